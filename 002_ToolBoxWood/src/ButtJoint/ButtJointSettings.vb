@@ -1,0 +1,14 @@
+Imports SOLROTIA.FrameWork.MVVM
+
+Namespace ButtJoint
+''' <summary>
+''' Empty settings type, kept so the tool has an object to serialize as XML.
+''' </summary>
+<Serializable>
+<Runtime.InteropServices.ClassInterface(Runtime.InteropServices.ClassInterfaceType.None)>
+Public Class ButtJointSettings
+    Inherits ViewModelBase.ViewModel
+    Implements ISettings
+
+End Class
+End Namespace

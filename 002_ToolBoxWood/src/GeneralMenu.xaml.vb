@@ -1,0 +1,11 @@
+Public Class GeneralMenu
+    Implements ISettingsControl
+    ''' <summary>
+    ''' Fixed German page name returned through ISettingsControl.
+    ''' </summary>
+    Public ReadOnly Property SettingName As String Implements ISettingsControl.SettingName
+        Get
+            Return "Allgemein"
+        End Get
+    End Property
+End Class
