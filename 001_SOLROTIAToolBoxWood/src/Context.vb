@@ -95,7 +95,7 @@ Friend Class Context
         _IoService = ioService
     End Sub
 
-    Public ReadOnly Property IoService As SOLROTIA.FrameWork.MVVM.IOService.IMessageService
+    Public ReadOnly Property IoService As SOLROTIA.FrameWork.MVVM.IOService.IMessageService Implements IContext.IoService
         Get
             Return _IoService
         End Get
@@ -107,11 +107,11 @@ Friend Class Context
     ''' Levels are translated to LogHelper levels before logging.
     ''' </summary>
     Public Sub Log(level As IContext.LogLevel, message As String) Implements IContext.Log
-        SOLROTIA.ToolBox.Wood.LogHelper.Log(GetLogLevel(level), message)
+        LogHelper.Log(GetLogLevel(level), message)
     End Sub
 
     Public Sub Log(level As IContext.LogLevel, message As String, exception As Exception) Implements IContext.Log
-        SOLROTIA.ToolBox.Wood.LogHelper.Log(GetLogLevel(level), message, exception)
+        LogHelper.Log(GetLogLevel(level), message, exception)
     End Sub
 
     Public Sub ShowManual() Implements IContext.ShowManual
@@ -126,22 +126,22 @@ Friend Class Context
 
     Private Function GetLogLevel(level As IContext.LogLevel) As LogHelper.LogLevel
         ' Off is the fallback for any level not listed below.
-        Dim retVal As SOLROTIA.ToolBox.Wood.LogHelper.LogLevel = LogHelper.LogLevel.Off
+        Dim retVal As LogHelper.LogLevel = LogHelper.LogLevel.Off
         Select Case level
             Case IContext.LogLevel.Off
-                retVal = SOLROTIA.ToolBox.Wood.LogHelper.LogLevel.Off
+                retVal = LogHelper.LogLevel.Off
             Case IContext.LogLevel.Trace
-                retVal = SOLROTIA.ToolBox.Wood.LogHelper.LogLevel.Trace
+                retVal = LogHelper.LogLevel.Trace
             Case IContext.LogLevel.Debug
-                retVal = SOLROTIA.ToolBox.Wood.LogHelper.LogLevel.Debug
+                retVal = LogHelper.LogLevel.Debug
             Case IContext.LogLevel.Info
-                retVal = SOLROTIA.ToolBox.Wood.LogHelper.LogLevel.Info
+                retVal = LogHelper.LogLevel.Info
             Case IContext.LogLevel.Warn
-                retVal = SOLROTIA.ToolBox.Wood.LogHelper.LogLevel.Warn
+                retVal = LogHelper.LogLevel.Warn
             Case IContext.LogLevel.Error
-                retVal = SOLROTIA.ToolBox.Wood.LogHelper.LogLevel.Error
+                retVal = LogHelper.LogLevel.Error
             Case IContext.LogLevel.Fatal
-                retVal = SOLROTIA.ToolBox.Wood.LogHelper.LogLevel.Fatal
+                retVal = LogHelper.LogLevel.Fatal
         End Select
         Return retVal
     End Function

@@ -23,6 +23,13 @@ Public Class CreatePlatesPropertyManagerPage
     Private _swModel As ModelDoc2
     Private ReadOnly _createPlate As CreatePlates.CreatePlates
     Private ReadOnly _settings As CreatePlatesSettings
+
+    Public Sub New(context As IContext, createPlate As CreatePlates.CreatePlates)
+        _context = context
+        _swApp = context.SwApp
+        _createPlate = createPlate
+        _settings = DirectCast(createPlate.Settings, CreatePlatesSettings)
+    End Sub
 #End Region
 
 #Region " Objekt "

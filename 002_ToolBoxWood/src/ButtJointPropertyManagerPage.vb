@@ -177,7 +177,7 @@ Public Class ButtJointPropertyManagerPage
             '********************** Spalt erstellen ***************************'
 
         Else
-            _context.IoService.SendMessage("An error occurred while attempting to create the PropertyManager Page", _buttJoint.Name, IoService.MessageReaction.OkOnly, IoService.MessageType.Error)
+            _context.IoService.SendMessage("An error occurred while attempting to create the PropertyManager Page", _buttJoint.Name, SOLROTIA.FrameWork.MVVM.IOService.MessageReaction.OkOnly, SOLROTIA.FrameWork.MVVM.IOService.MessageType.Error)
         End If
     End Sub
 

@@ -9,7 +9,7 @@ Friend Class Context
     End Sub
 
     Public ReadOnly Property IoService As IMessageService Implements IContext.IoService
-    Public Property SwApp As SolidWorks.Interop.sldworks.SldWorks
+    Public Property SwApp As SolidWorks.Interop.sldworks.SldWorks Implements IContext.SwApp
 
     Public Sub Log(level As IContext.LogLevel, message As String) Implements IContext.Log
         Call LogHelper.Log(GetLogLevel(level), message)

@@ -1,4 +1,4 @@
-Public Class CreatePlateSettingsControl
+Friend Class CreatePlateSettingsControl
     Implements ISettingsControl
 
     ''' <summary>

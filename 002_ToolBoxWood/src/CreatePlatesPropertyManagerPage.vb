@@ -53,6 +53,39 @@ Public Class CreatePlatesPropertyManagerPage
         _swApp = swApp
 
         _createPlate = createPlate
+        _retListFaces = New List(Of Face2)
+
+        ' The page is built once with this object as its handler; Show only fills and opens it.
+        Dim errors As Integer
+        Dim options As Integer = CInt(swPropertyManagerPageOptions_e.swPropertyManagerOptions_OkayButton Or swPropertyManagerPageOptions_e.swPropertyManagerOptions_CancelButton Or swPropertyManagerPageOptions_e.swPropertyManagerOptions_LockedPage Or swPropertyManagerPageOptions_e.swPropertyManagerOptions_PushpinButton)
+        _pmPage = _swApp.CreatePropertyManagerPage(createPlate.Name, options, Me, errors)
+        If errors <> CInt(swPropertyManagerPageStatus_e.swPropertyManagerPage_Okay) Then
+            _context.IoService.SendMessage("An error occurred while attempting to create the PropertyManager Page", createPlate.Name, SOLROTIA.FrameWork.MVVM.IOService.MessageReaction.OkOnly, SOLROTIA.FrameWork.MVVM.IOService.MessageType.Error)
+            Exit Sub
+        End If
+
+        Dim groupOptions As Integer = CInt(swAddGroupBoxOptions_e.swGroupBoxOptions_Visible Or swAddGroupBoxOptions_e.swGroupBoxOptions_Expanded)
+        Dim controlOptions As Integer = CInt(swAddControlOptions_e.swControlOptions_Visible Or swAddControlOptions_e.swControlOptions_Enabled)
+        Dim alignment As Short = CShort(swPropertyManagerPageControlLeftAlign_e.swControlAlign_Indent)
+
+        ' Faces: OnClose reads the items with CSelectionMark.
+        _pmGroupFaces = _pmPage.AddGroupBox(CGroupFacesID, "Flächen", groupOptions)
+        _pmSelection = _pmGroupFaces.AddControl2(CSelectionID, CShort(swPropertyManagerPageControlType_e.swControlType_Selectionbox), "Flächen", alignment, controlOptions, "Flächen der neuen Platten")
+        _pmSelection.SingleEntityOnly = False
+        _pmSelection.AllowMultipleSelectOfSameEntity = False
+        _pmSelection.Mark = CSelectionMark
+        _pmSelection.SetSelectionFilters(New swSelectType_e() {swSelectType_e.swSelFACES})
+
+        ' Offset as an amount in metres; the checkbox gives its sign.
+        _pmGroupOffset = _pmPage.AddGroupBox(CGroupOffsetID, "Versatz", groupOptions)
+        _pmOffset = _pmGroupOffset.AddControl2(COffsetID, CShort(swPropertyManagerPageControlType_e.swControlType_Numberbox), "Versatz", alignment, controlOptions, "Versatz")
+        _pmOffset.SetRange2(CInt(swNumberboxUnitType_e.swNumberBox_Length), 0.0, 1.0, True, 0.001, 0.01, 0.0001)
+        _pmOffsetRevert = _pmGroupOffset.AddControl2(COffsetRevertID, CShort(swPropertyManagerPageControlType_e.swControlType_Checkbox), "Richtung umkehren", alignment, controlOptions, "Richtung umkehren")
+
+        ' Direction of the extrusion: exactly one option is checked.
+        _pmGroupDirectionOfDischarge = _pmPage.AddGroupBox(CGroupDirectionOfDischargeID, "Austragungsrichtung", groupOptions)
+        _pmDirectionOfDischargeIn = _pmGroupDirectionOfDischarge.AddControl2(CDirectionOfDischargeInId, CShort(swPropertyManagerPageControlType_e.swControlType_Option), "Nach innen", alignment, controlOptions, "Nach innen")
+        _pmDirectionOfDischargeOut = _pmGroupDirectionOfDischarge.AddControl2(CDirectionOfDischargeInOut, CShort(swPropertyManagerPageControlType_e.swControlType_Option), "Nach außen", alignment, controlOptions, "Nach außen")
     End Sub
 
 #End Region 'Constructor

@@ -1,4 +1,4 @@
-Public Class CutListFolderRenamerSettingsControl
+Friend Class CutListFolderRenamerSettingsControl
     Implements ISettingsControl
     ''' <summary>
     ''' Fixed German page name returned through ISettingsControl.

@@ -1,4 +1,4 @@
-Public Class GeneralMenu
+Friend Class GeneralMenu
     Implements ISettingsControl
     ''' <summary>
     ''' Fixed German page name returned through ISettingsControl.

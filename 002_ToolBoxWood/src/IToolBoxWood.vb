@@ -56,6 +56,7 @@ Public Interface IContext
     End Enum
 
     ReadOnly Property IoService As SOLROTIA.FrameWork.MVVM.IOService.IMessageService
+    ReadOnly Property SwApp As SolidWorks.Interop.sldworks.SldWorks
 
     Sub Log(ByVal level As LogLevel, message As String)
     Sub Log(ByVal level As LogLevel, message As String, exception As Exception)

@@ -5,7 +5,7 @@ Imports System.Windows
 Imports System.Windows.Controls
 Imports System.Windows.Media
 
-Public Class SettingsMenu
+Friend Class SettingsMenu
     Private Property OkButton As Boolean = False
     Private Property OldJobCount As Integer = 0
     Private Property NewJobCount As Integer = 0

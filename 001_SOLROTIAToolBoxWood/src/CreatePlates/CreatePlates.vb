@@ -33,7 +33,7 @@ Namespace CreatePlates
         ''' </summary>
         Public ReadOnly Property DocumentsEnabled As IToolBoxWood.Document Implements IToolBoxWood.DocumentsEnabled
             Get
-                Return Wood.IToolBoxWood.Document.Assembly
+                Return IToolBoxWood.Document.Assembly
             End Get
         End Property
 
@@ -234,7 +234,7 @@ Namespace CreatePlates
                                                                          False)
 
                     If swFeat Is Nothing Then
-                        context.IoService.SendMessage("Feature wurde durch SOLIDWORKS nicht erzeugt.", Me.Name, , SOLROTIA.FrameWork.MVVM.IOService.MessageType.Error)
+                        context.IoService.SendMessage("Feature wurde durch SOLIDWORKS nicht erzeugt.", Me.Name, SOLROTIA.FrameWork.MVVM.IOService.MessageReaction.OkOnly, SOLROTIA.FrameWork.MVVM.IOService.MessageType.Error)
                     Else
                         Dim swFeatDef As SolidWorks.Interop.sldworks.ExtrudeFeatureData2 = TryCast(swFeat.GetDefinition, SolidWorks.Interop.sldworks.ExtrudeFeatureData2)
                         If swFeatDef IsNot Nothing Then

@@ -13,7 +13,7 @@ Namespace CutListFolderRenamer
         ''' LoadSettingsXml replaces this object. A settings control made before a load stays bound
         ''' to the old instance.
         ''' </summary>
-        Private _settings As New CutListFolderRenamerSettings(True)
+        Private _settings As New Global.ToolBox.Wood.CutListFolderRenamer.CutListFolderRenamerSettings(True)
 
         Public Event RunEnd As IToolBoxWood.RunEndEventHandler Implements IToolBoxWood.RunEnd
 
@@ -77,7 +77,7 @@ Namespace CutListFolderRenamer
             If Not String.IsNullOrEmpty(xml) Then
                 Dim reader As New StringReader(xml)
                 Dim serializer As New XmlSerializer(_settings.[GetType]())
-                _settings = CType(serializer.Deserialize(reader), CutListFolderRenamerSettings)
+                _settings = CType(serializer.Deserialize(reader), Global.ToolBox.Wood.CutListFolderRenamer.CutListFolderRenamerSettings)
                 reader.Close()
             End If
         End Sub
@@ -119,7 +119,7 @@ Namespace CutListFolderRenamer
                 ' Every value is followed by the separator, including the last. E.g. values "P12"
                 ' and "A" with "-" give "P12-A-". A missing property adds only the separator.
                 If _settings.PropertyNames IsNot Nothing Then
-                    For Each propertyItem As CustomProperty In _settings.PropertyNames.ToList
+                    For Each propertyItem As Global.ToolBox.Wood.CutListFolderRenamer.CustomProperty In _settings.PropertyNames.ToList
                         paraName = GetCustomProperty(swCustomPropertyManagerGen, swCustomPropertyManagerCon, propertyItem.Name)
                         paraIndex = paraIndex & paraName & _settings.PropertySeperator
                     Next
@@ -139,7 +139,7 @@ Namespace CutListFolderRenamer
                 Next
 
 
-                Dim cutListFolders As New List(Of CutlistFolder)
+                Dim cutListFolders As New List(Of Global.ToolBox.Wood.CutListFolderRenamer.CutlistFolder)
 
                 While ftFeature IsNot Nothing
                     swFeat = ftFeature.Object
@@ -171,7 +171,7 @@ Namespace CutListFolderRenamer
                                         ftBodyFolder = ftBodyFolder.GetNext
                                     End While
 
-                                    cutListFolders.Add(New CutlistFolder(CType(swFeat, Feature), bodies, paraIndex, _settings))
+                                    cutListFolders.Add(New Global.ToolBox.Wood.CutListFolderRenamer.CutlistFolder(CType(swFeat, Feature), bodies, paraIndex, _settings))
 
                                 End If
                             End If
@@ -209,8 +209,8 @@ Namespace CutListFolderRenamer
                 context.IoService.SendMessage(String.Format("Es ist eine Fehler bei {0} aufgetreten: {1}", Name,
                                                             swException.Message),
                                               Name,
-                                              IOService.MessageReaction.OnlyOK,
-                                              IOService.MessageType.CriticalError)
+                                              FrameWork.MVVM.IOService.MessageReaction.OnlyOK,
+                                              FrameWork.MVVM.IOService.MessageType.CriticalError)
             Finally
                 ' RunEnd is raised on success and on error alike.
                 RaiseEvent RunEnd(Me, New EventArgs())

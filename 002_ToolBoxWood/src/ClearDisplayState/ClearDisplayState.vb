@@ -122,9 +122,9 @@ Public Class ClearDisplayState
             Else
                 ' Assemblies need confirmation because every referenced part is activated and
                 ' processed one by one, which can be slow.
-                Dim answer = context.IoService.SendMessage("Soll der Anzeigestatus von allen Teilen der geöffneten Baugruppe wirklich entfernt werden?" & vbNewLine & vbNewLine & "Dieser Vorgang kann einige Zeit in Anspruch nehmen.", Name, IOService.MessageReaction.YesNo, IOService.MessageType.Question)
+                Dim answer = context.IoService.SendMessage("Soll der Anzeigestatus von allen Teilen der geöffneten Baugruppe wirklich entfernt werden?" & vbNewLine & vbNewLine & "Dieser Vorgang kann einige Zeit in Anspruch nehmen.", Name, SOLROTIA.FrameWork.MVVM.IOService.MessageReaction.YesNo, SOLROTIA.FrameWork.MVVM.IOService.MessageType.Question)
 
-                If answer = IOService.MessageResult.No Then
+                If answer = SOLROTIA.FrameWork.MVVM.IOService.MessageResult.No Then
                     RaiseEvent RunEnd(Me, New EventArgs)
                     Return
                 End If
@@ -194,12 +194,12 @@ Public Class ClearDisplayState
 
             ' Returning inside Try still runs Finally, so RunEnd is raised.
             If hasBodies = False Then
-                context.IoService.SendMessage("Es ist kein Körper vorhanden.", Name, IOService.MessageReaction.Ok, IOService.MessageType.Exclamation)
+                context.IoService.SendMessage("Es ist kein Körper vorhanden.", Name, SOLROTIA.FrameWork.MVVM.IOService.MessageReaction.Ok, SOLROTIA.FrameWork.MVVM.IOService.MessageType.Exclamation)
                 Return
             End If
 
             If fails.Count > 0 Then
-                context.IoService.SendMessage(String.Format("Anzeigestatus von {0} konnte nicht gelöscht werden.", Join(fails.ToArray, ", ")), Name, IOService.MessageReaction.Ok, IOService.MessageType.Exclamation)
+                context.IoService.SendMessage(String.Format("Anzeigestatus von {0} konnte nicht gelöscht werden.", Join(fails.ToArray, ", ")), Name, SOLROTIA.FrameWork.MVVM.IOService.MessageReaction.Ok, SOLROTIA.FrameWork.MVVM.IOService.MessageType.Exclamation)
             End If
 
             ' doc is the document that was active at the start, which is the assembly itself in
@@ -209,7 +209,7 @@ Public Class ClearDisplayState
             doc.ForceRebuild3(False)
         Catch ex As Exception
             ' Any exception ends the run with a message, and Finally still raises RunEnd.
-            context.IoService.SendMessage(String.Format("Es ist eine Fehler bei {0} aufgetreten: {1}", Name, ex.Message), Name, IOService.MessageReaction.Ok, IOService.MessageType.Err)
+            context.IoService.SendMessage(String.Format("Es ist eine Fehler bei {0} aufgetreten: {1}", Name, ex.Message), Name, SOLROTIA.FrameWork.MVVM.IOService.MessageReaction.Ok, SOLROTIA.FrameWork.MVVM.IOService.MessageType.Err)
         Finally
             RaiseEvent RunEnd(Me, New EventArgs)
         End Try

@@ -103,7 +103,7 @@ Namespace CreatePlates
         End Function
 
         Public Sub Run(context As IContext) Implements IToolBoxWood.Run
-            Dim propertyManagerPage As New CreatePlatesPropertyManagerPage(context, Me)
+            Dim propertyManagerPage As New CreatePlatesPropertyManagerPage(context, context.SwApp, Me, _settings)
             propertyManagerPage.Show()
         End Sub
 
@@ -208,7 +208,7 @@ Namespace CreatePlates
                     If feature Is Nothing Then
                         ' A failed extrusion is reported, and the loop still deletes the plane,
                         ' sets the property and moves on to the next face.
-                        context.IoService.SendMessage("Feature wurde durch SOLIDWORKS nicht erzeugt.", Name, IoService.MessageReaction.OkOnly, IoService.MessageType.Error)
+                        context.IoService.SendMessage("Feature wurde durch SOLIDWORKS nicht erzeugt.", Name, SOLROTIA.FrameWork.MVVM.IOService.MessageReaction.OkOnly, SOLROTIA.FrameWork.MVVM.IOService.MessageType.Error)
                     Else
                         Dim swExtrudedFeatureData As Solid.ExtrudeFeatureData2 = TryCast(feature.GetDefinition, Solid.ExtrudeFeatureData2)
                         If swExtrudedFeatureData IsNot Nothing Then

@@ -37,6 +37,58 @@ Public Class FaceHatchProcessor
         _swViewXform = swView.ModelToViewTransform
     End Sub
 
+    ''' <summary>
+    ''' Turns the hatch to the direction of its face's longest straight edge in the view, plus
+    ''' CFaceHatchAngleDeg. An edge and its reverse are one direction. A face without a straight
+    ''' edge of two distinct ends leaves the hatch as it is; so does a material hatch while
+    ''' ENABLEUSEMATERIALHATCH is off.
+    ''' </summary>
+    Public Sub Process(swFaceHatch As FaceHatch)
+        If swFaceHatch.UseMaterialHatch AndAlso Not ENABLEUSEMATERIALHATCH Then Exit Sub
+
+        Dim swFace As Face2 = swFaceHatch.Face
+        Dim startPt As Object = Nothing
+        Dim endPt As Object = Nothing
+        Dim maxLength As Double = 0
+        For Each swEdge As Edge In swFace.GetEdges
+            Dim swCurve As Curve = swEdge.GetCurve
+            Dim swStart As Vertex = swEdge.GetStartVertex
+            Dim swEnd As Vertex = swEdge.GetEndVertex
+            If swCurve.IsLine AndAlso swStart IsNot Nothing AndAlso swEnd IsNot Nothing Then
+                Dim p1 As Object = swStart.GetPoint
+                Dim p2 As Object = swEnd.GetPoint
+                Dim length As Double = Math.Sqrt((p2(0) - p1(0)) ^ 2 + (p2(1) - p1(1)) ^ 2 + (p2(2) - p1(2)) ^ 2)
+                If length > maxLength Then
+                    maxLength = length
+                    startPt = p1
+                    endPt = p2
+                End If
+            End If
+        Next
+        If startPt Is Nothing Then Exit Sub
+
+        ' Both ends into the view, then the direction of the line between them.
+        Dim viewStart As MathPoint = DirectCast(_swMathUtil.CreatePoint(startPt), MathPoint).MultiplyTransform(_swViewXform)
+        Dim viewEnd As MathPoint = DirectCast(_swMathUtil.CreatePoint(endPt), MathPoint).MultiplyTransform(_swViewXform)
+        Dim angleRad As Double
+        If Not GetAngleOfVector2D(viewStart.ArrayData(0), viewStart.ArrayData(1), viewEnd.ArrayData(0), viewEnd.ArrayData(1), angleRad) Then Exit Sub
+
+        ' [0, 2π) folded into (-π/2, π/2].
+        If angleRad > CPi3D2 Then
+            angleRad = angleRad - CPi2
+        ElseIf angleRad > CPiD2 Then
+            angleRad = angleRad - CPi
+        End If
+
+        angleRad = angleRad + DegToRad(CFaceHatchAngleDeg)
+        If angleRad < 0 Then angleRad = angleRad + CPi2
+        If angleRad >= CPi2 Then angleRad = angleRad - CPi2
+
+        ' A hatch from the material takes no angle of its own, so it gets its own hatch first.
+        If swFaceHatch.UseMaterialHatch Then swFaceHatch.UseMaterialHatch = False
+        swFaceHatch.Angle = angleRad
+    End Sub
+
 #End Region ' Public Methods
 
 #Region " Private Methods ------------------------------------------------------------------------ "

@@ -115,7 +115,7 @@ Public Class RotateHatches
             ' Only the first selected object is checked. If it is not a drawing view, all views
             ' are processed.
             If swSelMgr.GetSelectedObjectCount2(-1) > 0 Then
-                If swSelMgr.GetSelectedObjectType3(1, -1) = swSelectType_e.swSelVIEWS Then
+                If swSelMgr.GetSelectedObjectType3(1, -1) = SolidWorks.Interop.swconst.swSelectType_e.swSelVIEWS Then
                     swView = swSelMgr.GetSelectedObject6(1, -1)
                 End If
             End If
