@@ -21,8 +21,12 @@ Module Program
             Dim name = If(open < 0, callback, callback.Substring(0, open))
             Dim callArgs = If(open < 0, New Object() {}, New Object() {callback.Substring(open + 1).TrimEnd(")"c)})
             Dim seen = swApp.Messages.Count
-            Dim result = CallByName(swApp.CallbackTarget, name, CallType.Method, callArgs)
-            Console.WriteLine($"{callback} -> {If(result, "(kein Rückgabewert)")}")
+            Try
+                Dim result = CallByName(swApp.CallbackTarget, name, CallType.Method, callArgs)
+                Console.WriteLine($"{callback} -> {If(result, "(kein Rückgabewert)")}")
+            Catch ex As Exception
+                Console.WriteLine($"{callback} -> {ex.GetType().Name}: {ex.Message}")
+            End Try
             For Each msg In swApp.Messages.Skip(seen)
                 Console.WriteLine($"  Meldung: {msg.Text}")
             Next

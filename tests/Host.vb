@@ -2,22 +2,23 @@ Imports SolidWorks.Interop.sldworks
 Imports SolidWorks.Interop.swconst
 Imports Xunit
 
-' The settings file is shared by all tests, so they run one after another.
+' The settings file and the log are shared by all tests, so they run one after another.
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
-''' Plays the host as the example does: a stand-in host with a document, the add-in connected to it.
-''' The settings file the connect writes is removed before and after.
+''' Plays the host as the example does: a stand-in host with a document, the add-in connected to it,
+''' callbacks called by the strings the add-in gave. The settings file is removed afterwards.
 ''' </summary>
 Public Class Host
     Implements IDisposable
 
-    Public ReadOnly SwApp As New SldWorks() With {.Revision = "30.1.0"}
+    Public ReadOnly SwApp As New SldWorks()
     Public ReadOnly Addin As New SwAddin()
 
-    Public Sub New(Optional docType As swDocumentTypes_e = swDocumentTypes_e.swDocPART)
-        DeleteSettings()
-        SwApp.NewDocument(docType, "Dokument1")
+    Public Sub New(Optional docType As swDocumentTypes_e = swDocumentTypes_e.swDocPART, Optional revision As String = "30.1.0", Optional keepSettings As Boolean = False)
+        If Not keepSettings Then DeleteSettings()
+        SwApp.Revision = revision
+        If docType <> swDocumentTypes_e.swDocNONE Then SwApp.NewDocument(docType, "Dokument1")
         Assert.True(Addin.ConnectToSW(SwApp, 7))
     End Sub
 
@@ -26,6 +27,13 @@ Public Class Host
             Return SwApp.CommandManager.Groups.Single()
         End Get
     End Property
+
+    ''' <summary>Calls a callback string such as "RunAddin({guid})" on the callback object.</summary>
+    Public Function CallBack(callbackString As String) As Object
+        Dim open = callbackString.IndexOf("("c)
+        If open < 0 Then Return CallByName(SwApp.CallbackTarget, callbackString, CallType.Method)
+        Return CallByName(SwApp.CallbackTarget, callbackString.Substring(0, open), CallType.Method, callbackString.Substring(open + 1).TrimEnd(")"c))
+    End Function
 
     Public Shared Sub DeleteSettings()
         If IO.File.Exists(Settings.File) Then IO.File.Delete(Settings.File)

@@ -67,10 +67,22 @@ Namespace SOLROTIA.FrameWork.Common
             End Select
             Dim oldDir = Path.Combine(root, "SOLROTIA Software", name)
             Dim newDir = Path.Combine(root, "CaldarexPLM", name)
-            If Not Directory.Exists(oldDir) OrElse Directory.Exists(newDir) Then Return False
-            Directory.CreateDirectory(Path.GetDirectoryName(newDir))
-            Directory.Move(oldDir, newDir)
-            Return True
+            If Not Directory.Exists(oldDir) Then Return False
+            If Not Directory.Exists(newDir) Then
+                Directory.CreateDirectory(Path.GetDirectoryName(newDir))
+                Directory.Move(oldDir, newDir)
+                Return True
+            End If
+            ' The new folder exists already: files it lacks are moved into it.
+            Dim moved = False
+            For Each oldFile In Directory.GetFiles(oldDir)
+                Dim newFile = Path.Combine(newDir, Path.GetFileName(oldFile))
+                If Not File.Exists(newFile) Then
+                    File.Move(oldFile, newFile)
+                    moved = True
+                End If
+            Next
+            Return moved
         End Function
     End Class
 
