@@ -43,3 +43,21 @@ Public Class Host
         DeleteSettings()
     End Sub
 End Class
+
+''' <summary>
+''' A tool joined as AddAddinFromAssembly joins it, run through its AddinItem with the program's
+''' Context; its RunEnd events are counted.
+''' </summary>
+Public Class ToolRun
+    Public ReadOnly Item As AddinItem
+    Public RunEnds As Integer
+
+    Public Sub New(tool As IToolBoxWood)
+        AddHandler tool.RunEnd, Sub(sender, e) RunEnds += 1
+        Item = New AddinItem(tool, GetType(SwAddin).Assembly)
+    End Sub
+
+    Public Sub Run(swApp As SolidWorks.Interop.sldworks.SldWorks)
+        Item.Run(New Context(swApp, New IoService(swApp)))
+    End Sub
+End Class

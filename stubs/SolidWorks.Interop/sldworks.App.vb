@@ -103,9 +103,16 @@ Namespace SolidWorks.Interop.sldworks
             Return doc
         End Function
 
-        ''' <summary>Activates an open document by its title; Nothing when no such document is open.</summary>
+        ''' <summary>
+        ''' Activates a document by its title: an open one, or a part loaded by an open assembly,
+        ''' which then opens in its own window. Nothing when there is no such document.
+        ''' </summary>
         Public Function ActivateDoc3(Name As String, UseUserPreferences As Boolean, Option_ As Integer, ByRef Errors As Integer) As Object
             Dim doc = Documents.FirstOrDefault(Function(d) d.GetTitle() = Name)
+            If doc Is Nothing Then
+                doc = Documents.OfType(Of AssemblyDoc)().SelectMany(Function(a) a.Components).Select(Function(c) TryCast(c.Document, ModelDoc2)).FirstOrDefault(Function(d) d IsNot Nothing AndAlso d.GetTitle() = Name)
+                If doc IsNot Nothing Then Documents.Add(doc)
+            End If
             Errors = If(doc Is Nothing, 1, 0)
             If doc IsNot Nothing Then _activeDoc = doc
             Return doc

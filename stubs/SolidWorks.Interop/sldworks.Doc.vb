@@ -37,6 +37,7 @@ Namespace SolidWorks.Interop.sldworks
         Public Property SaveFlag As Boolean
         Public Property RebuildCount As Integer
         Public Property NamedView As String
+        Public Property LastFeatureAdded As Feature
 
         ''' <summary>The document type code (swDocumentTypes_e), as the host's API gives it.</summary>
         Public Shadows Function [GetType]() As Integer
@@ -51,6 +52,7 @@ Namespace SolidWorks.Interop.sldworks
         Public Function AddFeature(name As String, typeName As String) As Feature
             Dim feat As New Feature(Me, name, typeName)
             Features.Add(feat)
+            LastFeatureAdded = feat
             Return feat
         End Function
 
@@ -234,7 +236,11 @@ Namespace SolidWorks.Interop.sldworks
             Return Bodies.Cast(Of Object)().ToArray()
         End Function
 
+        ''' <summary>Host side: how often RemoveAllDisplayStates was called.</summary>
+        Public Property DisplayStateRemovals As Integer
+
         Public Function RemoveAllDisplayStates() As Boolean
+            DisplayStateRemovals += 1
             If Not DisplayStatesRemovable Then Return False
             DisplayStates.Clear()
             Return True

@@ -128,6 +128,7 @@ Namespace SolidWorks.Interop.sldworks
                 f.Parent = folder
             Next
             Target.Features.Insert(Math.Min(index, Target.Features.Count), folder)
+            Target.LastFeatureAdded = folder
             Return folder
         End Function
 

@@ -110,7 +110,7 @@ Namespace SolidWorks.Interop.sldworks
         End Function
 
         Public Function GetLastFeatureAdded() As Feature
-            Return _doc.EditDocument.AllFeatures().LastOrDefault(Function(f) f.IsSketch)
+            Return _doc.EditDocument.LastFeatureAdded
         End Function
     End Class
 

@@ -124,8 +124,8 @@ Public Class ClearDisplayState
                 ' processed one by one, which can be slow.
                 Dim answer = context.IoService.SendMessage("Soll der Anzeigestatus von allen Teilen der geöffneten Baugruppe wirklich entfernt werden?" & vbNewLine & vbNewLine & "Dieser Vorgang kann einige Zeit in Anspruch nehmen.", Name, SOLROTIA.FrameWork.MVVM.IOService.MessageReaction.YesNo, SOLROTIA.FrameWork.MVVM.IOService.MessageType.Question)
 
+                ' Finally raises RunEnd, once.
                 If answer = SOLROTIA.FrameWork.MVVM.IOService.MessageResult.No Then
-                    RaiseEvent RunEnd(Me, New EventArgs)
                     Return
                 End If
 
