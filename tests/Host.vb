@@ -35,6 +35,13 @@ Public Class Host
         Return CallByName(SwApp.CallbackTarget, callbackString.Substring(0, open), CallType.Method, callbackString.Substring(open + 1).TrimEnd(")"c))
     End Function
 
+    ''' <summary>The tools as the add-in loads them.</summary>
+    Public Shared Function LoadTools() As List(Of AddinItem)
+        Dim tools As New List(Of AddinItem)
+        Call New SwAddin().LoadAddins(tools)
+        Return tools
+    End Function
+
     Public Shared Sub DeleteSettings()
         If IO.File.Exists(Settings.File) Then IO.File.Delete(Settings.File)
     End Sub

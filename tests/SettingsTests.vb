@@ -7,24 +7,18 @@ Imports Xunit
 ''' <summary>The settings file: save and load, the old folder, the old single-tool layout, saves after a run.</summary>
 Public Class SettingsTests
 
-    Private Shared Function LoadTools() As List(Of AddinItem)
-        Dim tools As New List(Of AddinItem)
-        Call New SwAddin().LoadAddins(tools)
-        Return tools
-    End Function
-
     <Fact>
     Public Sub SaveAndLoad_EachToolsXmlUnderItsGuidWithItsUserId()
         Host.DeleteSettings()
         Try
-            Dim tools = LoadTools()
+            Dim tools = Host.LoadTools()
             Dim plates = tools.Single(Function(t) t.Name = "Autoplatte")
             plates.UserId = 123
             Dim globalSettings = Settings.LoadSettings(tools)
             DirectCast(plates.Settings, CreatePlatesSettings).Offset = 0.05
             globalSettings.Save()
 
-            Dim again = LoadTools()
+            Dim again = Host.LoadTools()
             Dim loaded = Settings.LoadSettings(again)
             Assert.Equal(tools.Select(Function(t) t.Guid).OrderBy(Function(g) g), loaded.SettingsAddins.Select(Function(a) a.Guid).OrderBy(Function(g) g))
             Assert.Equal(123, loaded.SettingsAddins.Single(Function(a) a.Guid = plates.Guid).UserId)
@@ -59,7 +53,7 @@ Public Class SettingsTests
             "<PropertyNames><CustomProperty><Name>Artikel</Name></CustomProperty></PropertyNames>" &
             "<PropertySeperator>_</PropertySeperator><FirstIndex>3</FirstIndex><Digits>2</Digits></Settings>")
         Try
-            Dim tools = LoadTools()
+            Dim tools = Host.LoadTools()
             Dim loaded = Settings.LoadSettings(tools)
             Assert.Empty(loaded.SettingsAddins)
             Dim renamer = DirectCast(tools.Single(Function(t) t.Guid = "{3309C8EF-E16D-45DF-8E26-C81E8D7A29B0}").Settings, CutListFolderRenamerSettings)
@@ -80,7 +74,7 @@ Public Class SettingsTests
             Dim face = part.AddBody("Brett", {0, 0, 0}, {0.5, 0.3, 0.02}).BoxFace(2, True)
             face.Component = assembly.AddComponent(part)
 
-            Dim tools = LoadTools()
+            Dim tools = Host.LoadTools()
             Settings.LoadSettings(tools)
             Dim plates = tools.Single(Function(t) t.Name = "Autoplatte")
             Dim context As New Context(host.SwApp, New IoService(host.SwApp))
@@ -100,7 +94,7 @@ Public Class SettingsTests
             DirectCast(page.Control(11), PropertyManagerPageNumberbox).Value = 0.05
             page.Close(okay:=True)
             Assert.NotEqual(stamp, IO.File.GetLastWriteTimeUtc(Settings.File))
-            Dim again = LoadTools()
+            Dim again = Host.LoadTools()
             Settings.LoadSettings(again)
             Assert.Equal(0.05, DirectCast(again.Single(Function(t) t.Name = "Autoplatte").Settings, CreatePlatesSettings).Offset)
         End Using

@@ -5,15 +5,9 @@ Imports Xunit
 ''' <summary>Each tool's settings as XML, through the AddinItems the add-in loads.</summary>
 Public Class ToolSettingsTests
 
-    Private Shared Function LoadTools() As List(Of AddinItem)
-        Dim tools As New List(Of AddinItem)
-        Call New SwAddin().LoadAddins(tools)
-        Return tools
-    End Function
-
     <Fact>
     Public Sub SaveThenLoad_GivesBackWhatWasSaved()
-        Dim tools = LoadTools()
+        Dim tools = Host.LoadTools()
         Dim plates = DirectCast(tools.Single(Function(t) t.Name = "Autoplatte").Settings, CreatePlatesSettings)
         plates.Offset = -0.012
         plates.FlipDirectionOfDischarge = False
@@ -22,7 +16,7 @@ Public Class ToolSettingsTests
         renamer.FirstIndex = 7
         renamer.CutListFolderPropertyName = "Teil"
 
-        Dim fresh = LoadTools()
+        Dim fresh = Host.LoadTools()
         For Each tool In tools
             Dim xml = tool.SaveXmlSettings()
             Dim other = fresh.Single(Function(t) t.Guid = tool.Guid)
@@ -39,7 +33,7 @@ Public Class ToolSettingsTests
     <Fact>
     Public Sub EmptyXml_RenamerAndButtJointKeepTheirSettingsOthersGetDefaults()
         Dim keeps = {"Zuschnittslistenordner umbenennen", "Stoß"}
-        For Each tool In LoadTools()
+        For Each tool In Host.LoadTools()
             Dim before = tool.Settings
             tool.LoadXmlSettings(String.Empty)
             If keeps.Contains(tool.Name) Then
@@ -53,7 +47,7 @@ Public Class ToolSettingsTests
 
     <Fact>
     Public Sub RenamerSettings_IndexAndDigitsAtLeastOneEmptyPropertyNamesBackToDefaults()
-        Dim renamer = LoadTools().Single(Function(t) t.Name = "Zuschnittslistenordner umbenennen")
+        Dim renamer = Host.LoadTools().Single(Function(t) t.Name = "Zuschnittslistenordner umbenennen")
         renamer.LoadXmlSettings("<CutListFolderRenamerSettings><CutListFolderPropertyName></CutListFolderPropertyName>" &
                                 "<CutListFolderPropertyIndex /><FirstIndex>0</FirstIndex><Digits>-3</Digits></CutListFolderRenamerSettings>")
         Dim settings = DirectCast(renamer.Settings, CutListFolderRenamerSettings)
