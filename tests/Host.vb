@@ -62,6 +62,7 @@ Public Class ToolRun
     Public Sub New(tool As IToolBoxWood)
         AddHandler tool.RunEnd, Sub(sender, e) RunEnds += 1
         Item = New AddinItem(tool, GetType(SwAddin).Assembly)
+        Settings.LoadSettings(New List(Of AddinItem) From {Item})
     End Sub
 
     Public Sub Run(swApp As SolidWorks.Interop.sldworks.SldWorks)

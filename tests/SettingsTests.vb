@@ -90,7 +90,6 @@ Public Class SettingsTests
             face.Select4(False, Nothing)
             plates.Run(context)
             Dim page = host.SwApp.Pages.Last()
-            DirectCast(page.Control(2), PropertyManagerPageSelectionbox).Items.Add(1)
             DirectCast(page.Control(11), PropertyManagerPageNumberbox).Value = 0.05
             page.Close(okay:=True)
             Assert.NotEqual(stamp, IO.File.GetLastWriteTimeUtc(Settings.File))

@@ -88,13 +88,10 @@ Imports System.Xml.Serialization
                 Next
             End If
         End If
-        ' SetSettings only reaches add-ins with a stored entry. When the file is missing or uses
-        ' the single-add-in layout, the list is empty and no add-in gets it.
-        For Each setting In tmpSettings.SettingsAddins
-            Dim addin = addins.FirstOrDefault(Function(item As AddinItem) item.Guid.Equals(setting.Guid))
-            If addin IsNot Nothing Then
-                addin.SetSettings(tmpSettings)
-            End If
+        ' Every add-in gets the settings, also without a stored entry (no file yet, or the
+        ' single-add-in layout), so that a setting changed during its run can be saved.
+        For Each addin In addins
+            addin.SetSettings(tmpSettings)
         Next
         Return tmpSettings
     End Function

@@ -83,7 +83,7 @@ Namespace SolidWorks.Interop.sldworks
         End Function
 
         Public Function CreatePropertyManagerPage(Title As String, Options As Integer, Handler As Object, ByRef Errors As Integer) As Object
-            Dim page As New PropertyManagerPage2(Title, Options, TryCast(Handler, PropertyManagerPage2Handler9))
+            Dim page As New PropertyManagerPage2(Me, Title, Options, TryCast(Handler, PropertyManagerPage2Handler9))
             Pages.Add(page)
             Errors = CInt(swPropertyManagerPageStatus_e.swPropertyManagerPage_Okay)
             Return page

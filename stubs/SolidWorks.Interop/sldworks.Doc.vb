@@ -56,6 +56,13 @@ Namespace SolidWorks.Interop.sldworks
             Return feat
         End Function
 
+        ''' <summary>Host side: appends a reference plane through a point with a normal.</summary>
+        Public Function AddPlane(name As String, origin As Double(), normal As Double()) As RefPlane
+            Dim feat = AddFeature(name, "RefPlane")
+            feat.RefPlane = New RefPlane(feat, New Plane(origin, normal))
+            Return feat.RefPlane
+        End Function
+
         ''' <summary>Host side: every feature, sub-features included, in tree order.</summary>
         Public Iterator Function AllFeatures() As IEnumerable(Of Feature)
             For Each f In Features
@@ -292,9 +299,9 @@ Namespace SolidWorks.Interop.sldworks
         Public Function InsertNewVirtualPart(Face As Object, ByRef Component As Component2) As Integer
             _virtualCount += 1
             Dim part As New PartDoc(App, $"Teil{_virtualCount}^{GetTitle()}")
-            part.AddFeature("Ebene vorne", "RefPlane")
-            part.AddFeature("Ebene oben", "RefPlane")
-            part.AddFeature("Ebene rechts", "RefPlane")
+            part.AddPlane("Ebene vorne", {0, 0, 0}, {0, 0, 1})
+            part.AddPlane("Ebene oben", {0, 0, 0}, {0, 1, 0})
+            part.AddPlane("Ebene rechts", {0, 0, 0}, {1, 0, 0})
             part.AddFeature("Skizze1", "ProfileFeature")
             Component = New Component2(Me, part, $"Teil{_virtualCount}^{IO.Path.GetFileNameWithoutExtension(GetTitle())}-1")
             Components.Add(Component)
@@ -310,7 +317,10 @@ Namespace SolidWorks.Interop.sldworks
                 comp = TryCast(ent?.GetComponent(), Component2)
             End If
             Information = If(comp Is Nothing, 1, 0)
-            If comp IsNot Nothing Then _editComponent = comp
+            If comp IsNot Nothing Then
+                _editComponent = comp
+                ClearSelection2(True)
+            End If
             Return Information
         End Function
 

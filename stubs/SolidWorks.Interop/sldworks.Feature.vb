@@ -58,17 +58,25 @@ Namespace SolidWorks.Interop.sldworks
             Return Nothing
         End Function
 
+        ''' <summary>The plane of the first selected plane, face or surface with the mark (-1: any).</summary>
+        Private Function SelectedPlane(mark As Integer) As Plane
+            For i = 1 To Selection.GetSelectedObjectCount2(mark)
+                Dim p = PlaneOf(Selection.GetSelectedObject6(i, mark))
+                If p IsNot Nothing Then Return p
+            Next
+            Return Nothing
+        End Function
+
         ''' <summary>
         ''' Distance (8): parallel to the first reference at the given distance, 256 flips the side.
         ''' Mid plane: half way between the first and the second reference.
         ''' </summary>
         Public Function InsertRefPlane(FirstConstraint As Integer, FirstConstraintValue As Double, SecondConstraint As Integer, SecondConstraintValue As Double, ThirdConstraint As Integer, ThirdConstraintValue As Double) As Object
-            Dim first = PlaneOf(Selection.GetSelectedObject6(1, 0))
-            If first Is Nothing Then first = PlaneOf(Selection.GetSelectedObject6(1, -1))
+            Dim first = If(SelectedPlane(0), SelectedPlane(-1))
             If first Is Nothing Then Return Nothing
             Dim result As Plane
             If (FirstConstraint And swRefPlaneReferenceConstraints_e.swRefPlaneReferenceConstraint_MidPlane) <> 0 Then
-                Dim second = PlaneOf(Selection.GetSelectedObject6(1, 1))
+                Dim second = SelectedPlane(1)
                 If second Is Nothing Then Return Nothing
                 result = first.Offset(first.Distance(second.Origin) / 2)
             ElseIf (FirstConstraint And swRefPlaneReferenceConstraints_e.swRefPlaneReferenceConstraint_Distance) <> 0 Then
@@ -85,7 +93,7 @@ Namespace SolidWorks.Interop.sldworks
 
         ''' <summary>An offset surface of the selected face or plane; Reverse puts it on the other side.</summary>
         Public Function InsertOffsetSurface(Thickness As Double, Reverse As Boolean) As Feature
-            Dim basePlane = PlaneOf(Selection.GetSelectedObject6(1, -1))
+            Dim basePlane = SelectedPlane(-1)
             If basePlane Is Nothing Then Return Nothing
             Dim feat = AddToTarget("Fläche-Versatz", "SurfaceOffset")
             feat.BasePlane = basePlane
@@ -98,11 +106,7 @@ Namespace SolidWorks.Interop.sldworks
         ''' normal points to is kept, the other one with Flip.
         ''' </summary>
         Public Function InsertCutSurface(Flip As Boolean, KeepPieceIndex As Integer, FeatureScope As Boolean, AutoSelect As Boolean, BodiesToMark As Object, ByRef NumberOfFeatures As Integer) As Feature
-            Dim cutPlane As Plane = Nothing
-            For Each obj In Selection.SelectedObjects()
-                cutPlane = PlaneOf(obj)
-                If cutPlane IsNot Nothing Then Exit For
-            Next
+            Dim cutPlane = SelectedPlane(-1)
             Dim part = TryCast(Target, PartDoc)
             If cutPlane Is Nothing OrElse part Is Nothing OrElse part.Bodies.Count = 0 Then
                 NumberOfFeatures = 0

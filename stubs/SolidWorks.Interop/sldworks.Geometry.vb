@@ -164,6 +164,14 @@ Namespace SolidWorks.Interop.sldworks
             Return f
         End Function
 
+        ''' <summary>Host side: whether a point lies in the box and on the kept side of every cut.</summary>
+        Public Function Contains(p As Double()) As Boolean
+            For i = 0 To 2
+                If p(i) < Min(i) OrElse p(i) > Max(i) Then Return False
+            Next
+            Return Cuts.All(Function(c) c.Plane.Distance(p) <= 0)
+        End Function
+
         ''' <summary>Volume and (volume-weighted) centre integrated on a grid over the clipped box.</summary>
         Friend Sub Integrate(ByRef volume As Double, ByRef moment As Double())
             Const n As Integer = 40

@@ -165,6 +165,11 @@ Namespace SolidWorks.Interop.sldworks
             Return SelectTypeOf(GetSelectedObject6(Index, Mark))
         End Function
 
+        ''' <summary>Host side: the mark of the selection at a 1-based position.</summary>
+        Public Function MarkAt(index As Integer) As Integer
+            Return _entries(index - 1).Value
+        End Function
+
         Public Function SetSelectedObjectMark(Index As Integer, Mark As Integer, Action As Integer) As Boolean
             If Index < 1 OrElse Index > _entries.Count Then Return False
             _entries(Index - 1) = New KeyValuePair(Of Object, Integer)(_entries(Index - 1).Key, Mark)

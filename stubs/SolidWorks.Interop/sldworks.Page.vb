@@ -7,13 +7,15 @@ Imports SolidWorks.Interop.swpublished
 Namespace SolidWorks.Interop.sldworks
 
     Public Class PropertyManagerPage2
-        Public Sub New(title As String, options As Integer, handler As PropertyManagerPage2Handler9)
+        Public Sub New(app As ISldWorks, title As String, options As Integer, handler As PropertyManagerPage2Handler9)
+            Application = app
             Me.Title = title
             Me.Options = options
             Me.Handler = handler
         End Sub
 
         ''' <summary>Host side: the page's state.</summary>
+        Public ReadOnly Property Application As ISldWorks
         Public ReadOnly Property Title As String
         Public ReadOnly Property Options As Integer
         Public ReadOnly Property Handler As PropertyManagerPage2Handler9
@@ -36,9 +38,22 @@ Namespace SolidWorks.Interop.sldworks
             Return g
         End Function
 
-        ''' <summary>Shows the page; the host then calls AfterActivation.</summary>
+        ''' <summary>
+        ''' Shows the page: a selection box with a mark takes the active document's selections
+        ''' with that mark; then the host calls AfterActivation.
+        ''' </summary>
         Public Function Show2(Options As Integer) As Integer
             IsShown = True
+            Dim doc = TryCast(Application?.ActiveDoc, IModelDoc2)
+            If doc IsNot Nothing Then
+                Dim selected = DirectCast(doc.SelectionManager, SelectionMgr)
+                For Each box In Groups.SelectMany(Function(g) g.Controls).OfType(Of PropertyManagerPageSelectionbox)().Where(Function(b) b.Mark > 0)
+                    box.Items.Clear()
+                    For i = 1 To selected.GetSelectedObjectCount()
+                        If selected.MarkAt(i) = box.Mark Then box.Items.Add(i)
+                    Next
+                Next
+            End If
             Handler?.AfterActivation()
             Return 0
         End Function
