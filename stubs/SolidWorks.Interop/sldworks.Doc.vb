@@ -362,7 +362,19 @@ Namespace SolidWorks.Interop.sldworks
 
         ''' <summary>Host side: the sheet first, then its drawing views.</summary>
         Public ReadOnly Property Views As New List(Of View)
-        Public Property AutomaticViewUpdate As Boolean = True
+        ''' <summary>Host side: every value AutomaticViewUpdate was set to, in turn.</summary>
+        Public ReadOnly Property ViewUpdateHistory As New List(Of Boolean)
+        Private _automaticViewUpdate As Boolean = True
+
+        Public Property AutomaticViewUpdate As Boolean
+            Get
+                Return _automaticViewUpdate
+            End Get
+            Set(value As Boolean)
+                _automaticViewUpdate = value
+                ViewUpdateHistory.Add(value)
+            End Set
+        End Property
 
         ''' <summary>Host side: adds a drawing view with the given model-to-view transform.</summary>
         Public Function AddView(name As String, modelToView As MathTransform) As View
@@ -377,7 +389,19 @@ Namespace SolidWorks.Interop.sldworks
     End Class
 
     Public Class ModelView
-        Public Property EnableGraphicsUpdate As Boolean = True
+        ''' <summary>Host side: every value EnableGraphicsUpdate was set to, in turn.</summary>
+        Public ReadOnly Property GraphicsUpdateHistory As New List(Of Boolean)
+        Private _enableGraphicsUpdate As Boolean = True
+
+        Public Property EnableGraphicsUpdate As Boolean
+            Get
+                Return _enableGraphicsUpdate
+            End Get
+            Set(value As Boolean)
+                _enableGraphicsUpdate = value
+                GraphicsUpdateHistory.Add(value)
+            End Set
+        End Property
         Public Property NextView As ModelView
         Public Function GetNext() As Object
             Return NextView
