@@ -7,12 +7,7 @@ Imports System.Text
 Namespace SOLROTIA.FrameWork.Common
 
     Public Class License
-        Private ReadOnly _product As String
-        Private ReadOnly _computerKey As String
-
         Public Sub New(product As String, computerKey As String, serial As String)
-            _product = product
-            _computerKey = computerKey
             Sn = serial
         End Sub
 
@@ -51,20 +46,13 @@ Namespace SOLROTIA.FrameWork.Common
     Public NotInheritable Class Settings
         Public Enum Destination
             COMMON_APPLICATION_DATA
-            APPLICATION_DATA
-            LOCAL_APPLICATION_DATA
         End Enum
 
         ''' <summary>
         ''' Moves "SOLROTIA Software\name" below the destination to "CaldarexPLM\name". True when it moved.
         ''' </summary>
         Public Shared Function MoveToCaldarexPlm(destination As Destination, name As String) As Boolean
-            Dim root As String
-            Select Case destination
-                Case Destination.APPLICATION_DATA : root = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData)
-                Case Destination.LOCAL_APPLICATION_DATA : root = Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData)
-                Case Else : root = Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData)
-            End Select
+            Dim root = Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData)
             Dim oldDir = Path.Combine(root, "SOLROTIA Software", name)
             Dim newDir = Path.Combine(root, "CaldarexPLM", name)
             If Not Directory.Exists(oldDir) Then Return False

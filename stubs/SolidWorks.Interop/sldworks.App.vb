@@ -22,9 +22,8 @@ Namespace SolidWorks.Interop.sldworks
 
         ''' <summary>Host side: the revision string RevisionNumber answers.</summary>
         Public Property Revision As String = "30.1.0"
-        ''' <summary>Host side: the object and cookie given to SetAddinCallbackInfo.</summary>
+        ''' <summary>Host side: the object given to SetAddinCallbackInfo.</summary>
         Public ReadOnly Property CallbackTarget As Object
-        Public ReadOnly Property Cookie As Integer
         ''' <summary>Host side: open documents, message boxes shown, pages created.</summary>
         Public ReadOnly Property Documents As New List(Of ModelDoc2)
         Public ReadOnly Property Messages As New List(Of MessageRecord)
@@ -38,7 +37,6 @@ Namespace SolidWorks.Interop.sldworks
 
         Public Function SetAddinCallbackInfo(ModuleHandle As Long, AddinCallbacks As Object, Cookie As Integer) As Boolean
             _CallbackTarget = AddinCallbacks
-            _Cookie = Cookie
             Return True
         End Function
 
@@ -117,12 +115,6 @@ Namespace SolidWorks.Interop.sldworks
             If doc IsNot Nothing Then _activeDoc = doc
             Return doc
         End Function
-
-        ''' <summary>Host side: opens a document (e.g. a part of an assembly) without a new title.</summary>
-        Public Sub OpenDocument(doc As ModelDoc2)
-            If Not Documents.Contains(doc) Then Documents.Add(doc)
-            _activeDoc = doc
-        End Sub
 
         Public Sub CloseDoc(Name As String)
             Dim doc = Documents.FirstOrDefault(Function(d) d.GetTitle() = Name)
@@ -216,9 +208,8 @@ Namespace SolidWorks.Interop.sldworks
         Public Property MainIconList As Object
         Public Property HasToolbar As Boolean
         Public Property HasMenu As Boolean
-        ''' <summary>Host side: the items, spacers and whether the group was activated.</summary>
+        ''' <summary>Host side: the items and whether the group was activated.</summary>
         Public ReadOnly Property Items As New List(Of CommandItem)
-        Public ReadOnly Property SpacerCount As Integer
         Public ReadOnly Property IsActive As Boolean
 
         ''' <summary>Returns the item's index within the group.</summary>
@@ -228,7 +219,6 @@ Namespace SolidWorks.Interop.sldworks
         End Function
 
         Public Function AddSpacer2(Position As Integer, MenuTBOption As Integer) As Boolean
-            _SpacerCount += 1
             Return True
         End Function
 

@@ -75,10 +75,6 @@ Namespace SolidWorks.Interop.sldworks
         Public Function GetEdges() As Object
             Return Edges.Cast(Of Object)().ToArray()
         End Function
-
-        Public Function GetBody() As Object
-            Return Body
-        End Function
     End Class
 
     Public Class Edge

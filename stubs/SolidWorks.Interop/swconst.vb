@@ -19,17 +19,14 @@ Namespace SolidWorks.Interop.swconst
     End Enum
 
     Public Enum swMessageBoxBtn_e
-        swMbAbortRetryIgnore = 1
         swMbOk = 2
         swMbOkCancel = 3
-        swMbRetryCancel = 4
         swMbYesNo = 5
         swMbYesNoCancel = 6
     End Enum
 
     Public Enum swMessageBoxResult_e
         swMbHitAbort = 1
-        swMbHitIgnore = 2
         swMbHitNo = 3
         swMbHitOk = 4
         swMbHitRetry = 5
@@ -45,9 +42,7 @@ Namespace SolidWorks.Interop.swconst
 
     Public Enum swSelectType_e
         swSelNOTHING = 0
-        swSelEDGES = 1
         swSelFACES = 2
-        swSelVERTICES = 3
         swSelDATUMPLANES = 4
         swSelSKETCHES = 9
         swSelVIEWS = 12
@@ -58,33 +53,26 @@ Namespace SolidWorks.Interop.swconst
 
     Public Enum swBodyType_e
         swAllBodies = -1
-        swSolidBody = 0
-        swSheetBody = 1
     End Enum
 
     Public Enum swCustomInfoType_e
-        swCustomInfoUnknown = 0
         swCustomInfoText = 30
     End Enum
 
     Public Enum swCustomPropertyAddOption_e
         swCustomPropertyOnlyIfNew = 0
         swCustomPropertyDeleteAndAdd = 1
-        swCustomPropertyReplaceValue = 2
     End Enum
 
     Public Enum swFeatureMgrPane_e
         swFeatMgrPaneTop = 0
-        swFeatMgrPaneBottom = 1
     End Enum
 
     Public Enum swTreeControlItemType_e
         swFeatureManagerItem_Unsupported = 0
-        swFeatureManagerItem_Feature = 1
     End Enum
 
     Public Enum swFeatureTreeFolderType_e
-        swFeatureTreeFolder_EmptyBefore = 1
         swFeatureTreeFolder_Containing = 2
     End Enum
 
@@ -93,23 +81,19 @@ Namespace SolidWorks.Interop.swconst
     End Enum
 
     Public Enum swRefPlaneReferenceConstraints_e
-        swRefPlaneReferenceConstraint_Parallel = 1
         swRefPlaneReferenceConstraint_Distance = 8
         swRefPlaneReferenceConstraint_MidPlane = 128
         swRefPlaneReferenceConstraint_OptionFlip = 256
     End Enum
 
     Public Enum swRefPlaneReferenceConstraint_e
-        swRefPlaneReferenceConstraint_Parallel = 1
         swRefPlaneReferenceConstraint_Distance = 8
         swRefPlaneReferenceConstraint_MidPlane = 128
         swRefPlaneReferenceConstraint_OptionFlip = 256
     End Enum
 
     Public Enum swRebuildOnActivation_e
-        swUserDecision = 0
         swDontRebuildActiveDoc = 1
-        swRebuildActiveDoc = 2
     End Enum
 
     Public Enum swPropertyManagerPageOptions_e
@@ -121,11 +105,9 @@ Namespace SolidWorks.Interop.swconst
 
     Public Enum swPropertyManagerPageStatus_e
         swPropertyManagerPage_Okay = 0
-        swPropertyManagerPage_UnsupportedContext = 1
     End Enum
 
     Public Enum swPropertyManagerPageCloseReasons_e
-        swPropertyManagerPageClose_UnknownReason = 0
         swPropertyManagerPageClose_Okay = 1
         swPropertyManagerPageClose_Cancel = 2
         swPropertyManagerPageClose_Apply = 5
@@ -136,7 +118,6 @@ Namespace SolidWorks.Interop.swconst
         swControlType_Checkbox = 2
         swControlType_Button = 3
         swControlType_Option = 4
-        swControlType_Textbox = 5
         swControlType_Listbox = 6
         swControlType_Combobox = 7
         swControlType_Numberbox = 8
@@ -144,12 +125,10 @@ Namespace SolidWorks.Interop.swconst
     End Enum
 
     Public Enum swPropertyManagerPageControlLeftAlign_e
-        swControlAlign_LeftEdge = 1
         swControlAlign_Indent = 2
     End Enum
 
     Public Enum swControlAlign_e
-        swControlAlign_LeftEdge = 1
         swControlAlign_Indent = 2
     End Enum
 
@@ -168,7 +147,6 @@ Namespace SolidWorks.Interop.swconst
     End Enum
 
     Public Enum swNumberboxUnitType_e
-        swNumberBox_UnitlessDouble = 0
         swNumberBox_Length = 3
     End Enum
 
