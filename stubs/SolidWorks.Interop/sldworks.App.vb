@@ -302,69 +302,66 @@ Namespace SolidWorks.Interop.sldworks
         End Function
     End Class
 
-    Public Class MathPoint
-        Private ReadOnly _data As Double()
-        Public Sub New(data As Double())
-            _data = data
+    ''' <summary>The coordinates of a point, a vector or a transform.</summary>
+    Public MustInherit Class MathData
+        Protected ReadOnly Data As Double()
+
+        Protected Sub New(data As Double())
+            Me.Data = data
         End Sub
 
         Public ReadOnly Property ArrayData As Object
             Get
-                Return _data.Clone()
+                Return Data.Clone()
             End Get
         End Property
+    End Class
+
+    Public Class MathPoint
+        Inherits MathData
+        Public Sub New(data As Double())
+            MyBase.New(data)
+        End Sub
 
         Public Function MultiplyTransform(Transform As MathTransform) As Object
-            Return New MathPoint(Transform.Apply(_data, True))
+            Return New MathPoint(Transform.Apply(Data, True))
         End Function
     End Class
 
     Public Class MathVector
-        Private ReadOnly _data As Double()
+        Inherits MathData
         Public Sub New(data As Double())
-            _data = data
+            MyBase.New(data)
         End Sub
-
-        Public ReadOnly Property ArrayData As Object
-            Get
-                Return _data.Clone()
-            End Get
-        End Property
 
         ''' <summary>A vector turns and scales with the transform but does not move.</summary>
         Public Function MultiplyTransform(Transform As MathTransform) As Object
-            Return New MathVector(Transform.Apply(_data, False))
+            Return New MathVector(Transform.Apply(Data, False))
         End Function
     End Class
 
     Public Class MathTransform
-        Private ReadOnly _data As Double()
+        Inherits MathData
         Public Sub New(data As Double())
-            _data = data
+            MyBase.New(data)
         End Sub
-
-        Public ReadOnly Property ArrayData As Object
-            Get
-                Return _data.Clone()
-            End Get
-        End Property
 
         ''' <summary>p' = p · R · scale + T (T only for points).</summary>
         Friend Function Apply(p As Double(), withTranslation As Boolean) As Double()
-            Dim s = If(_data(12) = 0, 1.0, _data(12))
+            Dim s = If(Data(12) = 0, 1.0, Data(12))
             Dim r(2) As Double
             For j = 0 To 2
-                r(j) = (p(0) * _data(j) + p(1) * _data(3 + j) + p(2) * _data(6 + j)) * s
-                If withTranslation Then r(j) += _data(9 + j)
+                r(j) = (p(0) * Data(j) + p(1) * Data(3 + j) + p(2) * Data(6 + j)) * s
+                If withTranslation Then r(j) += Data(9 + j)
             Next
             Return r
         End Function
 
         Public Function Inverse() As Object
-            Dim s = If(_data(12) = 0, 1.0, _data(12))
+            Dim s = If(Data(12) = 0, 1.0, Data(12))
             Dim m(8) As Double
             For i = 0 To 8
-                m(i) = _data(i) * s
+                m(i) = Data(i) * s
             Next
             Dim det = m(0) * (m(4) * m(8) - m(5) * m(7)) - m(1) * (m(3) * m(8) - m(5) * m(6)) + m(2) * (m(3) * m(7) - m(4) * m(6))
             Dim inv(12) As Double
@@ -378,7 +375,7 @@ Namespace SolidWorks.Interop.sldworks
             inv(7) = (m(1) * m(6) - m(0) * m(7)) / det
             inv(8) = (m(0) * m(4) - m(1) * m(3)) / det
             For j = 0 To 2
-                inv(9 + j) = -(_data(9) * inv(j) + _data(10) * inv(3 + j) + _data(11) * inv(6 + j))
+                inv(9 + j) = -(Data(9) * inv(j) + Data(10) * inv(3 + j) + Data(11) * inv(6 + j))
             Next
             inv(12) = 1
             Return New MathTransform(inv)
