@@ -32,6 +32,13 @@ Namespace SolidWorks.Interop.sldworks
         Public ReadOnly Property Extension As ModelDocExtension
         Public ReadOnly Property FeatureManager As FeatureManager
         Public ReadOnly Property SelectionManager As Object
+
+        ''' <summary>The selection manager, typed.</summary>
+        Friend ReadOnly Property Selection As SelectionMgr
+            Get
+                Return DirectCast(SelectionManager, SelectionMgr)
+            End Get
+        End Property
         Public ReadOnly Property ConfigurationManager As ConfigurationManager
         Public ReadOnly Property SketchManager As SketchManager
         Public Property SaveFlag As Boolean
@@ -82,7 +89,7 @@ Namespace SolidWorks.Interop.sldworks
         End Function
 
         Public Sub ClearSelection2(All As Boolean)
-            DirectCast(SelectionManager, SelectionMgr).Clear()
+            Selection.Clear()
         End Sub
 
         Public Function SelectByID(Name As String, Type As String, X As Double, Y As Double, Z As Double) As Boolean
@@ -90,9 +97,8 @@ Namespace SolidWorks.Interop.sldworks
         End Function
 
         Private Sub SetSelectedVisible(visible As Boolean, sketches As Boolean)
-            For Each obj In DirectCast(SelectionManager, SelectionMgr).SelectedObjects()
-                Dim feat = TryCast(obj, Feature)
-                If feat Is Nothing AndAlso TypeOf obj Is RefPlane Then feat = DirectCast(obj, RefPlane).Feature
+            For Each obj In Selection.SelectedObjects()
+                Dim feat = Feature.FeatureOf(obj)
                 If feat Is Nothing Then Continue For
                 Dim isSketch = feat.GetTypeName2() = "ProfileFeature" OrElse feat.GetTypeName2() = "3DProfileFeature"
                 If isSketch = sketches Then feat.Visible = visible
@@ -154,7 +160,7 @@ Namespace SolidWorks.Interop.sldworks
         End Property
 
         Public Sub EditSketch()
-            Dim sketch = TryCast(DirectCast(SelectionManager, SelectionMgr).SelectedObjects().FirstOrDefault(), Feature)
+            Dim sketch = TryCast(Selection.SelectedObjects().FirstOrDefault(), Feature)
             SketchManager.ActiveSketch = sketch
         End Sub
 
@@ -162,7 +168,7 @@ Namespace SolidWorks.Interop.sldworks
         Public Function SketchOffsetEntities2(Offset As Double, BothDirections As Boolean, Chain As Boolean) As Boolean
             Dim sketch = SketchManager.ActiveSketch
             If sketch Is Nothing Then Return False
-            Dim faces = DirectCast(SelectionManager, SelectionMgr).SelectedObjects().OfType(Of Face2)().ToList()
+            Dim faces = Selection.SelectedObjects().OfType(Of Face2)().ToList()
             If faces.Count = 0 Then Return False
             For Each f In faces
                 sketch.SketchOffsets.Add(New SketchOffset With {.Face = f, .Offset = Offset})
@@ -173,9 +179,8 @@ Namespace SolidWorks.Interop.sldworks
         ''' <summary>Deletes the selected features.</summary>
         Public Function EditDelete() As Boolean
             Dim deleted = False
-            For Each obj In DirectCast(SelectionManager, SelectionMgr).SelectedObjects().ToList()
-                Dim feat = TryCast(obj, Feature)
-                If feat Is Nothing AndAlso TypeOf obj Is RefPlane Then feat = DirectCast(obj, RefPlane).Feature
+            For Each obj In Selection.SelectedObjects().ToList()
+                Dim feat = Feature.FeatureOf(obj)
                 If feat IsNot Nothing Then deleted = feat.Delete() OrElse deleted
             Next
             ClearSelection2(True)
@@ -310,7 +315,7 @@ Namespace SolidWorks.Interop.sldworks
 
         ''' <summary>Edits the selected component's part in context.</summary>
         Public Function EditPart2(Silent As Boolean, AllowReadOnly As Boolean, ByRef Information As Integer) As Integer
-            Dim sel = DirectCast(SelectionManager, SelectionMgr).SelectedObjects().ToList()
+            Dim sel = Selection.SelectedObjects().ToList()
             Dim comp = sel.OfType(Of Component2)().LastOrDefault()
             If comp Is Nothing Then
                 Dim ent = sel.OfType(Of IEntity)().LastOrDefault()

@@ -21,12 +21,12 @@ Namespace SolidWorks.Interop.sldworks
 
         Private ReadOnly Property Selection As SelectionMgr
             Get
-                Return DirectCast(_doc.SelectionManager, SelectionMgr)
+                Return _doc.Selection
             End Get
         End Property
 
         ''' <summary>The first unused name of the form prefix1, prefix2, ...</summary>
-        Private Function NewName(prefix As String) As String
+        Friend Function NewName(prefix As String) As String
             Dim i = 1
             While IsNameUsed(swNameType_e.swFeatureName, prefix & i)
                 i += 1
@@ -124,7 +124,7 @@ Namespace SolidWorks.Interop.sldworks
         ''' <summary>A containing folder takes the selected features of the edited part.</summary>
         Public Function InsertFeatureTreeFolder2(Type As Integer) As Feature
             Dim folder As New Feature(Target, NewName("Ordner"), "FtrFolder")
-            Dim members = Selection.SelectedObjects().Select(Function(o) If(TypeOf o Is RefPlane, DirectCast(o, RefPlane).Feature, TryCast(o, Feature))).Where(Function(f) f IsNot Nothing AndAlso f.Document Is Target).ToList()
+            Dim members = Selection.SelectedObjects().Select(AddressOf Feature.FeatureOf).Where(Function(f) f IsNot Nothing AndAlso f.Document Is Target).ToList()
             Dim index = If(members.Count = 0, Target.Features.Count, members.Select(Function(f) Target.Features.IndexOf(f)).Where(Function(i) i >= 0).DefaultIfEmpty(Target.Features.Count).Min())
             For Each f In members
                 f.Detach()
@@ -213,6 +213,12 @@ Namespace SolidWorks.Interop.sldworks
                 Return BasePlane.Offset(If(data.Flip, -data.Distance, data.Distance))
             End Get
         End Property
+
+        ''' <summary>The feature a selected object stands for: a feature, or the feature of a reference plane.</summary>
+        Friend Shared Function FeatureOf(obj As Object) As Feature
+            If TypeOf obj Is RefPlane Then Return DirectCast(obj, RefPlane).Feature
+            Return TryCast(obj, Feature)
+        End Function
 
         Public Function GetTypeName2() As String
             Return TypeName

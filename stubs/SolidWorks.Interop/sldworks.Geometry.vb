@@ -14,7 +14,7 @@ Namespace SolidWorks.Interop.sldworks
 
         Public Function Select4(Append As Boolean, Data As SelectData) As Boolean
             Dim doc = DirectCast(If(Document?.App?.ActiveDoc, Document), IModelDoc2)
-            DirectCast(doc.SelectionManager, SelectionMgr).Add(Me, If(Data Is Nothing, 0, Data.Mark), Append)
+            doc.Selection.Add(Me, If(Data Is Nothing, 0, Data.Mark), Append)
             Return True
         End Function
 
@@ -255,7 +255,7 @@ Namespace SolidWorks.Interop.sldworks
         End Function
 
         Public Function Select4(Append As Boolean, Data As SelectData, ShowPopup As Boolean) As Boolean
-            DirectCast(Assembly.SelectionManager, SelectionMgr).Add(Me, If(Data Is Nothing, 0, Data.Mark), Append)
+            Assembly.Selection.Add(Me, If(Data Is Nothing, 0, Data.Mark), Append)
             Return True
         End Function
 
@@ -319,7 +319,7 @@ Namespace SolidWorks.Interop.sldworks
             If ActiveSketch IsNot Nothing Then
                 ActiveSketch = Nothing
             Else
-                ActiveSketch = DirectCast(_doc.SelectionManager, SelectionMgr).SelectedObjects().OfType(Of Feature)().FirstOrDefault(Function(f) f.IsSketch)
+                ActiveSketch = _doc.Selection.SelectedObjects().OfType(Of Feature)().FirstOrDefault(Function(f) f.IsSketch)
             End If
         End Sub
 
@@ -328,12 +328,7 @@ Namespace SolidWorks.Interop.sldworks
                 ActiveSketch = Nothing
                 Return
             End If
-            Dim target = _doc.EditDocument
-            Dim i = 1
-            While target.AllFeatures().Any(Function(f) f.Name = "3DSkizze" & i)
-                i += 1
-            End While
-            ActiveSketch = target.AddFeature("3DSkizze" & i, "3DProfileFeature")
+            ActiveSketch = _doc.EditDocument.AddFeature(_doc.FeatureManager.NewName("3DSkizze"), "3DProfileFeature")
         End Sub
     End Class
 

@@ -87,7 +87,7 @@ Namespace SolidWorks.Interop.sldworks
             For Each d In docs
                 Dim feat = d.AllFeatures().FirstOrDefault(Function(f) f.Name = parts(0))
                 If feat IsNot Nothing Then
-                    DirectCast(_doc.SelectionManager, SelectionMgr).Add(feat, Mark, Append)
+                    _doc.Selection.Add(feat, Mark, Append)
                     Return True
                 End If
             Next
@@ -99,7 +99,7 @@ Namespace SolidWorks.Interop.sldworks
             Dim count = 0
             If Not AppendFlag Then _doc.ClearSelection2(True)
             For Each obj In DirectCast(Objects, IEnumerable)
-                DirectCast(_doc.SelectionManager, SelectionMgr).Add(obj, If(Data Is Nothing, 0, Data.Mark), True)
+                _doc.Selection.Add(obj, If(Data Is Nothing, 0, Data.Mark), True)
                 count += 1
             Next
             Return count

@@ -46,7 +46,7 @@ Namespace SolidWorks.Interop.sldworks
             IsShown = True
             Dim doc = TryCast(Application?.ActiveDoc, IModelDoc2)
             If doc IsNot Nothing Then
-                Dim selected = DirectCast(doc.SelectionManager, SelectionMgr)
+                Dim selected = doc.Selection
                 For Each box In Groups.SelectMany(Function(g) g.Controls).OfType(Of PropertyManagerPageSelectionbox)().Where(Function(b) b.Mark > 0)
                     box.Items.Clear()
                     For i = 1 To selected.GetSelectedObjectCount()
