@@ -33,6 +33,8 @@ Public Class AssemblyToolTests
         Return face
     End Function
 
+    Private Const Escape As Integer = swPropertyManagerPageCloseReasons_e.swPropertyManagerPageClose_UserEscape
+
     Private Shared Function Field(Of T)(handler As Object, name As String) As T
         Return DirectCast(handler.GetType().GetField(name, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(handler), T)
     End Function
@@ -81,6 +83,14 @@ Public Class AssemblyToolTests
         Assert.Null(asm.EditComponent)
         Assert.Empty(swApp.Messages)
         Assert.Equal(1, run.RunEnds)
+
+        ' The pinned page stays open: Escape makes nothing, and OK with an emptied box warns
+        ' instead of making the last plates again.
+        page.Handler.OnClose(Escape)
+        page.Handler.AfterClose()
+        DirectCast(page.Control(2), PropertyManagerPageSelectionbox).Items.Clear()
+        Assert.Throws(Of COMException)(Sub() page.Close(okay:=True))
+        Assert.Equal(3, asm.Components.Count)
     End Sub
 
     <Fact>
@@ -144,9 +154,12 @@ Public Class AssemblyToolTests
         handler.OnGroupCheck(17, False)
         Assert.Equal((0S, False, False, False), (combo.CurrentSelection, combo.Enabled, gap.Enabled, gap2.Visible))
 
-        ' Process names a WPF type and cannot run under Mono; Cancel ends the run without it.
+        ' Process names a WPF type and cannot run under Mono. After the OKs above, Escape ends the
+        ' run without it, as Cancel does.
+        handler.OnClose(Escape)
+        handler.AfterClose()
         page.Close(okay:=False)
-        Assert.Equal(1, run.RunEnds)
+        Assert.Equal(2, run.RunEnds)
     End Sub
 
     <Fact>
@@ -173,7 +186,7 @@ Public Class AssemblyToolTests
         run.Run(swApp)
         Dim page = swApp.Pages.Single()
         Dim gap = DirectCast(page.Control(7), PropertyManagerPageNumberbox)
-        Assert.Equal((False, False, True), (page.Group(17).Checked, gap.Enabled, gap.Visible))
+        Assert.Equal((True, False, False, True), (page.Group(17).Visible, page.Group(17).Checked, gap.Enabled, gap.Visible))
 
         joint.Select4(False, Nothing)
         left.Select(True)
@@ -203,6 +216,39 @@ Public Class AssemblyToolTests
         Assert.Equal({2555}, asm.Extension.Commands)
         Assert.Empty(swApp.Messages)
         Assert.Equal(1, run.RunEnds)
+    End Sub
+
+    <Fact>
+    Public Sub ButtJoint_APinnedPageJoinsOnlyItsNewPicksAndEscapeJoinsNothing()
+        Dim left = Board("Links", 0, 0.6)
+        Dim right = Board("Rechts", 0.5, 1.0)
+        Dim joint = asm.AddPlane("Stoßebene", {0.55, 0, 0}, {1, 0, 0})
+        Dim run As New ToolRun(New ButtJoint.ButtJoint())
+        run.Run(swApp)
+        Dim page = swApp.Pages.Single()
+        Dim confirm = Sub(comp As Component2, gapChecked As Boolean)
+                          joint.Select4(False, Nothing)
+                          comp.Select(True)
+                          DirectCast(page.Control(3), PropertyManagerPageSelectionbox).Items.Clear()
+                          DirectCast(page.Control(3), PropertyManagerPageSelectionbox).Items.Add(1)
+                          DirectCast(page.Control(6), PropertyManagerPageSelectionbox).Items.Clear()
+                          DirectCast(page.Control(6), PropertyManagerPageSelectionbox).Items.Add(2)
+                          page.Group(17).Checked = gapChecked
+                          DirectCast(page.Control(7), PropertyManagerPageNumberbox).Value = 0.002
+                          page.Close(okay:=True)
+                      End Sub
+
+        confirm(left, True)
+        ' Confirmed again without a new Show: the right board alone, with the gap unchecked.
+        confirm(right, False)
+        Assert.Single(left.Document.Features, Function(f) f.GetTypeName2() = "FtrFolder")
+        Assert.Equal({"SurfaceCut"}, right.Document.Features.Single(Function(f) f.GetTypeName2() = "FtrFolder").Children.Select(Function(f) f.GetTypeName2()))
+
+        page.Handler.OnClose(Escape)
+        page.Handler.AfterClose()
+        Assert.Single(right.Document.Features, Function(f) f.GetTypeName2() = "FtrFolder")
+        Assert.Empty(swApp.Messages)
+        Assert.Equal(3, run.RunEnds)
     End Sub
 
     <Fact>

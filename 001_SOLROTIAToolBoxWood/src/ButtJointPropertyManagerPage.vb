@@ -33,8 +33,7 @@ Public Class ButtJointPropertyManagerPage
     Const BitmapID As Integer = 14
     Const ActiveXID As Integer = 15
     ''' <summary>
-    ''' Starts False, so a page closed with neither Cancel nor Okay still counts as not
-    ''' cancelled in AfterClose.
+    ''' Set in OnClose: every close other than Okay counts as cancelled in AfterClose.
     ''' </summary>
     Dim ClickedCancel As Boolean
     Private Enum SelMark_e
@@ -132,7 +131,7 @@ Public Class ButtJointPropertyManagerPage
             pm_Selection2.Height = 100
             pm_Selection2.SetSelectionFilters(SelType)
 
-            pm_GroupGap = pm_Page.AddGroupBox(GroupIDGap, "Spalt hinzufügen", swAddGroupBoxOptions_e.swGroupBoxOptions_Checkbox + swAddGroupBoxOptions_e.swGroupBoxOptions_Expanded)
+            pm_GroupGap = pm_Page.AddGroupBox(GroupIDGap, "Spalt hinzufügen", swAddGroupBoxOptions_e.swGroupBoxOptions_Checkbox + swAddGroupBoxOptions_e.swGroupBoxOptions_Expanded + swAddGroupBoxOptions_e.swGroupBoxOptions_Visible)
             iCtrlType = swAddControlOptions_e.swControlOptions_Visible + swAddControlOptions_e.swControlOptions_Enabled
             pm_Number = pm_GroupGap.AddControl2(NumberID, CShort(swPropertyManagerPageControlType_e.swControlType_Numberbox), "Spalt",
                                        CShort(2), iCtrlType, "Spalt")
@@ -172,8 +171,8 @@ Public Class ButtJointPropertyManagerPage
     End Sub
 
     ''' <summary>
-    ''' Selections are read here while the page still holds them. Apply leaves ClickedCancel as
-    ''' it was.
+    ''' Selections are read here while the page still holds them. Any close other than Okay
+    ''' (Cancel, Escape, the document closing) cancels the run.
     ''' </summary>
     Sub OnClose(Reason As Integer) Implements PropertyManagerPage2Handler9.OnClose
         ' Reason is one of these values:
@@ -181,7 +180,7 @@ Public Class ButtJointPropertyManagerPage
         '   swPropertyManagerPageCloseReasons_e.swPropertyManagerPageClose_Cancel
         '   swPropertyManagerPageCloseReasons_e.swPropertyManagerPageClose_Apply
 
-        If Reason = swPropertyManagerPageCloseReasons_e.swPropertyManagerPageClose_Cancel Then
+        If Reason <> swPropertyManagerPageCloseReasons_e.swPropertyManagerPageClose_Okay Then
             ClickedCancel = True
         ElseIf Reason = swPropertyManagerPageCloseReasons_e.swPropertyManagerPageClose_Okay Then
             Dim swSelMgr As SelectionMgr = _swModel.SelectionManager
@@ -190,6 +189,8 @@ Public Class ButtJointPropertyManagerPage
             Else
                 _face1 = Nothing
             End If
+            ' A pinned page is confirmed again without Show, so the list is emptied here too.
+            _compList.Clear()
             If pm_Selection2.ItemCount > 0 Then
                 ' Selection indices are mapped to objects through the model's
                 ' SelectionManager, using mark -1 so any mark matches.
@@ -198,10 +199,11 @@ Public Class ButtJointPropertyManagerPage
                 Next
             End If
 
-            ' Only a checked gap group overwrites _gap; otherwise it keeps its earlier value,
-            ' which is 0 on first use.
+            ' Only a checked gap group gives a gap; unchecked means none.
             If pm_GroupGap.Checked Then
                 _gap = pm_Number.Value
+            Else
+                _gap = 0
             End If
             ClickedCancel = False
         End If

@@ -29,6 +29,37 @@ Public Class CreatePlatesPropertyManagerPage
         _swApp = context.SwApp
         _createPlate = createPlate
         _settings = DirectCast(createPlate.Settings, CreatePlatesSettings)
+        _retListFaces = New List(Of Face2)
+
+        ' PMP einmal mit diesem Objekt als Handler aufbauen; Show füllt und öffnet es nur.
+        Dim errors As Integer
+        Dim options = swPropertyManagerPageOptions_e.swPropertyManagerOptions_OkayButton Or swPropertyManagerPageOptions_e.swPropertyManagerOptions_CancelButton Or swPropertyManagerPageOptions_e.swPropertyManagerOptions_LockedPage Or swPropertyManagerPageOptions_e.swPropertyManagerOptions_PushpinButton
+        _pmPage = _swApp.CreatePropertyManagerPage(createPlate.Name, options, Me, errors)
+        If errors <> swPropertyManagerPageStatus_e.swPropertyManagerPage_Okay Then
+            _context.IoService.SendMessage("An error occurred while attempting to create the PropertyManager Page", createPlate.Name, SOLROTIA.FrameWork.MVVM.IOService.MessageReaction.OkOnly, SOLROTIA.FrameWork.MVVM.IOService.MessageType.Error)
+            Exit Sub
+        End If
+
+        Dim groupOptions = swAddGroupBoxOptions_e.swGroupBoxOptions_Visible Or swAddGroupBoxOptions_e.swGroupBoxOptions_Expanded
+        Dim controlOptions = swAddControlOptions_e.swControlOptions_Visible Or swAddControlOptions_e.swControlOptions_Enabled
+        Dim alignment = swPropertyManagerPageControlLeftAlign_e.swControlAlign_Indent
+
+        ' Flächen: OnClose liest die Einträge mit CSelectionMark.
+        _pmGroupFaces = _pmPage.AddGroupBox(CGroupFacesID, "Flächen", groupOptions)
+        _pmSelection = _pmGroupFaces.AddControl2(CSelectionID, swPropertyManagerPageControlType_e.swControlType_Selectionbox, "Flächen", alignment, controlOptions, "Flächen der neuen Platten")
+        _pmSelection.Mark = CSelectionMark
+        _pmSelection.SetSelectionFilters(New swSelectType_e() {swSelectType_e.swSelFACES})
+
+        ' Versatz als Betrag in Metern, die Checkbox gibt das Vorzeichen.
+        _pmGroupOffset = _pmPage.AddGroupBox(CGroupOffsetID, "Versatz", groupOptions)
+        _pmOffset = _pmGroupOffset.AddControl2(COffsetID, swPropertyManagerPageControlType_e.swControlType_Numberbox, "Versatz", alignment, controlOptions, "Versatz")
+        _pmOffset.SetRange2(swNumberboxUnitType_e.swNumberBox_Length, 0.0, 1.0, True, 0.001, 0.01, 0.0001)
+        _pmOffsetRevert = _pmGroupOffset.AddControl2(COffsetRevertID, swPropertyManagerPageControlType_e.swControlType_Checkbox, "Richtung umkehren", alignment, controlOptions, "Richtung umkehren")
+
+        ' Austragungsrichtung: genau eine Option ist gewählt.
+        _pmGroupDirectionOfDischarge = _pmPage.AddGroupBox(CGroupDirectionOfDischargeID, "Austragungsrichtung", groupOptions)
+        _pmDirectionOfDischargeIn = _pmGroupDirectionOfDischarge.AddControl2(CDirectionOfDischargeInId, swPropertyManagerPageControlType_e.swControlType_Option, "Nach innen", alignment, controlOptions, "Nach innen")
+        _pmDirectionOfDischargeOut = _pmGroupDirectionOfDischarge.AddControl2(CDirectionOfDischargeInOut, swPropertyManagerPageControlType_e.swControlType_Option, "Nach außen", alignment, controlOptions, "Nach außen")
     End Sub
 #End Region
 
@@ -139,20 +170,21 @@ Public Class CreatePlatesPropertyManagerPage
     ''' <param name="Reason">Schließen Grund</param>
     Public Sub OnClose(Reason As Integer) Implements PropertyManagerPage2Handler9.OnClose
 
-        ' Cancel returns before the settings are touched, so the values shown in the page are
-        ' discarded. AfterClose then skips Process.
-        If Reason = swPropertyManagerPageCloseReasons_e.swPropertyManagerPageClose_Cancel Then
+        ' Every close other than Okay (Cancel, Escape, the document closing) returns before the
+        ' settings are touched, so the values shown in the page are discarded. AfterClose then
+        ' skips Process.
+        If Reason <> swPropertyManagerPageCloseReasons_e.swPropertyManagerPageClose_Okay Then
             _clickedCancel = True
             Exit Sub
         End If
 
-        ' Close reasons other than Cancel and Okay change nothing here.
         If Reason = swPropertyManagerPageCloseReasons_e.swPropertyManagerPageClose_Okay Then
 
             ' Bei OK:
             Dim swSelMgr = CType(_swModel.SelectionManager, SelectionMgr)
 
-            ' Liste der Auswählten Ebenen ermitteln.
+            ' Liste der Auswählten Ebenen ermitteln, bei angepinntem PMP nur die dieser Bestätigung.
+            _retListFaces.Clear()
             If _pmSelection.ItemCount > 0 Then
                 ' SelectionIndex turns the box's 0-based item into the selection manager index.
                 ' The mark argument 1 equals CSelectionMark.

@@ -239,8 +239,7 @@ Public Class MiterPropertyManagerPage
     ''' </summary>
     Public Sub AfterClose() Implements PropertyManagerPage2Handler9.AfterClose
 
-        ' If Reason was neither 1 nor 2, ClickedCancel keeps its value from the previous
-        ' close.
+        ' Every close other than OK set ClickedCancel in OnClose.
         If Not ClickedCancel Then
             _miter.Process(_context, _face1, _gap1, _face2, _gap2)
         End If
@@ -275,7 +274,7 @@ Public Class MiterPropertyManagerPage
         'If the page is closed via the Cancel button or the 'X' button then Reason will be 2
         'If the page is closed via the Save button then Reason will be 3
 
-        If Reason = 2 Then   'Cancel clicked
+        If Reason <> 1 Then   'Cancel clicked, or closed otherwise
             ClickedCancel = True
 
         ElseIf Reason = 1 Then '[OK] clicked

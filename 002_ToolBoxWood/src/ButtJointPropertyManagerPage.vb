@@ -165,8 +165,8 @@ Public Class ButtJointPropertyManagerPage
             'Create the second group of controls
             ctrlType = "Spalt hinzufügen"
             ' For group boxes this argument carries style options rather than an id. Here the
-            ' gap group is expanded and has a checkbox that OnGroupCheck and OnClose read.
-            groupId = CInt(swAddGroupBoxOptions_e.swGroupBoxOptions_Expanded Or swAddGroupBoxOptions_e.swGroupBoxOptions_Checkbox)
+            ' gap group is visible, expanded and has a checkbox that OnGroupCheck and OnClose read.
+            groupId = CInt(swAddGroupBoxOptions_e.swGroupBoxOptions_Expanded Or swAddGroupBoxOptions_e.swGroupBoxOptions_Checkbox Or swAddGroupBoxOptions_e.swGroupBoxOptions_Visible)
             pm_GroupGap = pm_Page.AddGroupBox(GroupIDGap, ctrlType, groupId)
 
             groupId = SelectionID
@@ -193,8 +193,7 @@ Public Class ButtJointPropertyManagerPage
     ''' Runs after the page has closed, so the model is edited only once the page is gone.
     ''' </summary>
     Sub AfterClose() Implements PropertyManagerPage2Handler9.AfterClose
-        ' Only an explicit Cancel suppresses the join. Any other close reason still calls
-        ' Process with whatever OnClose collected.
+        ' Only OK joins; OnClose set ClickedCancel for every other close reason.
         If ClickedCancel = False Then
             _buttJoint.Process(_context, _face1, _compList, _gap)
         End If
@@ -209,7 +208,7 @@ Public Class ButtJointPropertyManagerPage
     ''' </summary>
     Sub OnClose(Reason As Integer) Implements PropertyManagerPage2Handler9.OnClose
         '/// Close event
-        If Reason = CInt(swPropertyManagerPageCloseReasons_e.swPropertyManagerPageClose_Cancel) Then
+        If Reason <> CInt(swPropertyManagerPageCloseReasons_e.swPropertyManagerPageClose_Okay) Then
             ClickedCancel = True
         ElseIf Reason = CInt(swPropertyManagerPageCloseReasons_e.swPropertyManagerPageClose_Okay) Then
             'Get the entities selected after the OK button has been pressed
@@ -230,17 +229,21 @@ Public Class ButtJointPropertyManagerPage
                 _face1 = Nothing
             End If
 
+            ' A pinned page is confirmed again without Show, so the list is emptied here too.
+            _compList.Clear()
             If pm_Selection2.ItemCount() > 0 Then
                 For i As Integer = 0 To pm_Selection2.ItemCount - 1
-                    ' Components are appended in box order. The list is emptied only by Show.
+                    ' Components are appended in box order.
                     _compList.Add(swSelMgr.GetSelectedObject6(pm_Selection2.SelectionIndex(i), dSelMark))
                 Next
             End If
 
 
-            ' When the group is unchecked, _gap keeps its previous value (0 until first set).
+            ' An unchecked group means no gap.
             If (pm_GroupGap.Checked) Then
                 _gap = pm_Number.Value
+            Else
+                _gap = 0
             End If
 
             ClickedCancel = False

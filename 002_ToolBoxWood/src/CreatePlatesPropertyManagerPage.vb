@@ -113,7 +113,7 @@ Public Class CreatePlatesPropertyManagerPage
     ' Local variables
     Dim _clickedCancel As Boolean
     ''' <summary>
-    ''' Filled in OnClose on OK and handed to Process in AfterClose.
+    ''' Filled anew in OnClose on OK and handed to Process in AfterClose.
     ''' </summary>
     Dim _retListFaces As List(Of Face2)
 
@@ -169,13 +169,15 @@ Public Class CreatePlatesPropertyManagerPage
     ''' Close button pressed, OK or Cancel clicked or esc clicked
     ''' </summary>
     Public Sub OnClose(ByVal Reason As Integer) Implements PropertyManagerPage2Handler9.OnClose
-        ' After Cancel, AfterClose skips Process but still calls OnRunEnd.
-        If Reason = CType(swPropertyManagerPageCloseReasons_e.swPropertyManagerPageClose_Cancel, Integer) Then
+        ' After any close other than OK, AfterClose skips Process but still calls OnRunEnd.
+        If Reason <> CType(swPropertyManagerPageCloseReasons_e.swPropertyManagerPageClose_Okay, Integer) Then
             _clickedCancel = True
             Exit Sub
         End If
         If Reason = CType(swPropertyManagerPageCloseReasons_e.swPropertyManagerPageClose_Okay, Integer) Then
             Dim selMgr As SelectionMgr = DirectCast(_swModel.SelectionManager, SelectionMgr)
+            ' A pinned page is confirmed again on the same instance: only this confirmation's faces count.
+            _retListFaces.Clear()
             If _pmSelection.ItemCount > 0 Then
                 ' Selection box items are 0-based. SelectionIndex is read together with mark 1,
                 ' which must stay equal to CSelectionMark.

@@ -223,8 +223,8 @@ Public Class MiterPropertyManagerPage
     End Sub
 
     ''' <summary>
-    ''' Runs after the page has closed. Process runs unless Cancel was pressed, and OnRunEnd
-    ''' runs either way.
+    ''' Runs after the page has closed. Process runs only after OK, and OnRunEnd runs either
+    ''' way.
     ''' </summary>
     Public Sub AfterClose() Implements PropertyManagerPage2Handler9.AfterClose
         If ClickedCancel = False Then
@@ -234,12 +234,12 @@ Public Class MiterPropertyManagerPage
     End Sub
 
     ''' <summary>
-    ''' All inputs are read here, before AfterClose runs Process. Close reasons other than
-    ''' Cancel and OK change nothing, so ClickedCancel keeps its earlier value.
+    ''' All inputs are read here, before AfterClose runs Process. Every close reason other than
+    ''' OK (Cancel, Escape, the document closing) counts as Cancel.
     ''' </summary>
     Public Sub OnClose(ByVal Reason As Integer) Implements PropertyManagerPage2Handler9.OnClose
 
-        If Reason = CInt(swPropertyManagerPageCloseReasons_e.swPropertyManagerPageClose_Cancel) Then
+        If Reason <> CInt(swPropertyManagerPageCloseReasons_e.swPropertyManagerPageClose_Okay) Then
             ClickedCancel = True
         ElseIf Reason = CInt(swPropertyManagerPageCloseReasons_e.swPropertyManagerPageClose_Okay) Then
             Dim swSelMgr As SelectionMgr = DirectCast(_swModel.SelectionManager, SelectionMgr)

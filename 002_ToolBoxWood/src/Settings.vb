@@ -64,10 +64,10 @@ Imports System.Xml.Serialization
         If Not System.IO.File.Exists(File) Then
             tmpSettings._listAddins = addins
         Else
-            Dim fs As New StreamReader(File)
-            Dim x As New XmlSerializer(tmpSettings.GetType)
-            tmpSettings = CType(x.Deserialize(fs), Settings)
-            fs.Close()
+            Using fs As New StreamReader(File)
+                Dim x As New XmlSerializer(tmpSettings.GetType)
+                tmpSettings = CType(x.Deserialize(fs), Settings)
+            End Using
             tmpSettings._listAddins = addins
             ' No SettingsAddins entries means a single-add-in layout. Its root element is renamed
             ' so the XML deserializes as CutListFolderRenamerSettings for that add-in.

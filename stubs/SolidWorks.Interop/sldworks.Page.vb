@@ -80,13 +80,14 @@ Namespace SolidWorks.Interop.sldworks
             Me.Caption = caption
             Checked = (options And swAddGroupBoxOptions_e.swGroupBoxOptions_Checked) <> 0
             Expanded = (options And swAddGroupBoxOptions_e.swGroupBoxOptions_Expanded) <> 0
+            Visible = (options And swAddGroupBoxOptions_e.swGroupBoxOptions_Visible) <> 0
         End Sub
 
         Public ReadOnly Property Id As Integer
         Public ReadOnly Property Caption As String
         Public Property Checked As Boolean
         Public Property Expanded As Boolean
-        Public Property Visible As Boolean = True
+        Public Property Visible As Boolean
         Public ReadOnly Property Controls As New List(Of PropertyManagerPageControl)
 
         Public Function AddControl2(Id As Integer, ControlType As Short, Caption As String, LeftAlign As Short, Options As Integer, Tip As String) As Object

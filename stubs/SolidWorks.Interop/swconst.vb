@@ -110,6 +110,7 @@ Namespace SolidWorks.Interop.swconst
     Public Enum swPropertyManagerPageCloseReasons_e
         swPropertyManagerPageClose_Okay = 1
         swPropertyManagerPageClose_Cancel = 2
+        swPropertyManagerPageClose_UserEscape = 4
         swPropertyManagerPageClose_Apply = 5
     End Enum
 

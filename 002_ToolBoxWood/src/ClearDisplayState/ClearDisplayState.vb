@@ -174,7 +174,7 @@ Public Class ClearDisplayState
 
                 Dim bodies As Object = part.GetBodies2(swBodyType_e.swAllBodies, False)
 
-                ' Only parts with at least one body are cleaned and closed.
+                ' Only parts with at least one body are cleaned; every part activated above is closed.
                 If Not bodies Is Nothing Then
                     ' This becomes true as soon as any part has bodies. The "no body" message
                     ' appears only when none of them has one.
@@ -185,10 +185,10 @@ Public Class ClearDisplayState
                         ' stopping the run.
                         fails.Add(itmfailedToClear.GetTitle)
                     End If
+                End If
 
-                    If Not isPart Then
-                        context.SwApp.CloseDoc(itmfailedToClear.GetTitle)
-                    End If
+                If Not isPart Then
+                    context.SwApp.CloseDoc(itmfailedToClear.GetTitle)
                 End If
             Next
 

@@ -65,8 +65,10 @@ Public Class IconSolrotia
 
         ' An SVG takes precedence over a bitmap when both are set.
         If Not SvgDoc Is Nothing Then
+            bmpResult.Dispose()
             bmpResult = CreateBitmapInResolution(SvgDoc, resolution)
         ElseIf Not Me.Bmp Is Nothing Then
+            bmpResult.Dispose()
             bmpResult = CreateBitmapInResolution(Me.Bmp, resolution)
         End If
 
@@ -84,7 +86,7 @@ Public Class IconSolrotia
 
         'Quadratisches Bitmap mit SideMax*SideMax erstellen
         'Transparente Initialisierung die nicht quadratischen Bilder quadratisch machen
-        Dim bmpReturn As Bitmap = New Bitmap(resolution, resolution)
+        Dim bmpReturn As Bitmap
 
         ' The longer side sets the square, so the image is letterboxed, not stretched. For
         ' example, 32x48 becomes a 48x48 square with 8 pixels of padding on the left and right.

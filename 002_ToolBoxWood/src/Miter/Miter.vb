@@ -146,6 +146,7 @@ Public Class Miter
 
                     If reference Is Nothing Then
                         context.IoService.SendMessage("Referenzebene konnte nicht eingefügt werden.", Me.Name)
+                        swAssy.EditAssembly()
                         Exit Sub
                     End If
                     If i = 0 Then
@@ -254,7 +255,7 @@ Public Class Miter
                     End If
 
                     If Not selectedObjects.Item(i2).RefPlaneOrig Is Nothing Then
-                        swModel.Extension.SelectByID2(swCompoDoc.GetEntityName(selectedObjects.Item(i2).RefPlaneOrig), "PLANE", 0, 0, 0, True, -1, Nothing, 0)
+                        swModel.Extension.SelectByID2(swCompoDoc.GetEntityName(selectedObjects.Item(i2).RefPlaneOrig) & "@" & compoIDString, "PLANE", 0, 0, 0, True, -1, Nothing, 0)
                     End If
 
                     Dim swFeatFolder As Feature = swModel.FeatureManager.InsertFeatureTreeFolder2(swFeatureTreeFolderType_e.swFeatureTreeFolder_Containing)

@@ -90,16 +90,17 @@ Public Class RotateHatches
     End Sub
 
     Private Sub Process(context As IContext)
+        Dim swModel As ModelDoc2 = Nothing
+        Dim oDrawing As DrawingDoc = Nothing
         Try
-            Dim swModel As ModelDoc2 = context.SwApp.ActiveDoc
+            swModel = context.SwApp.ActiveDoc
             Dim modifiedCount As Integer = 0
             Dim hatchesOriginallyPresentCount As Integer = 0
-            Dim oDrawing As DrawingDoc
             Dim swView As SolidWorks.Interop.sldworks.View = Nothing
 
             oDrawing = swModel
             ' View updates and graphics updates are switched off for every model view while
-            ' hatches change, and they are switched back on after processing.
+            ' hatches change, and they are switched back on in Finally, also after an error.
             oDrawing.AutomaticViewUpdate = False
 
             Dim swModelView As ModelView = swModel.GetFirstModelView
@@ -153,18 +154,20 @@ Public Class RotateHatches
                 Loop
             End If
 
-            oDrawing.AutomaticViewUpdate = True
-
-            swModelView = swModel.GetFirstModelView
-            Do While Not swModelView Is Nothing
-                swModelView.EnableGraphicsUpdate = True
-                swModelView = swModelView.GetNext
-            Loop
-
         Catch ex As Exception
-            ' Errors are reported as a message. RunEnd is still raised in Finally.
+            ' Errors are reported as a message. The updates are switched on and RunEnd is still
+            ' raised in Finally.
             context.IoService.SendMessage(String.Format("Es ist eine Fehler bei {0} aufgetreten: {1}", Me.Name, ex.Message))
         Finally
+            If oDrawing IsNot Nothing Then
+                oDrawing.AutomaticViewUpdate = True
+
+                Dim swModelView As ModelView = swModel.GetFirstModelView
+                Do While Not swModelView Is Nothing
+                    swModelView.EnableGraphicsUpdate = True
+                    swModelView = swModelView.GetNext
+                Loop
+            End If
             RaiseEvent RunEnd(Me, EventArgs.Empty)
         End Try
     End Sub
