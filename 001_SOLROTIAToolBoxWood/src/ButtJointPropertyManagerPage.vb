@@ -182,7 +182,7 @@ Public Class ButtJointPropertyManagerPage
 
         If Reason <> swPropertyManagerPageCloseReasons_e.swPropertyManagerPageClose_Okay Then
             ClickedCancel = True
-        ElseIf Reason = swPropertyManagerPageCloseReasons_e.swPropertyManagerPageClose_Okay Then
+        Else
             Dim swSelMgr As SelectionMgr = _swModel.SelectionManager
             If pm_Selection.ItemCount = 1 Then
                 _face1 = swSelMgr.GetSelectedObject6(pm_Selection.SelectionIndex(0), -1)

@@ -277,7 +277,7 @@ Public Class MiterPropertyManagerPage
         If Reason <> 1 Then   'Cancel clicked, or closed otherwise
             ClickedCancel = True
 
-        ElseIf Reason = 1 Then '[OK] clicked
+        Else '[OK] clicked
 
             Dim swSelMgr As SelectionMgr
             swSelMgr = CType(_swModel.SelectionManager, SelectionMgr)

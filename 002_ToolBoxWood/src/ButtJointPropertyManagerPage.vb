@@ -210,7 +210,7 @@ Public Class ButtJointPropertyManagerPage
         '/// Close event
         If Reason <> CInt(swPropertyManagerPageCloseReasons_e.swPropertyManagerPageClose_Okay) Then
             ClickedCancel = True
-        ElseIf Reason = CInt(swPropertyManagerPageCloseReasons_e.swPropertyManagerPageClose_Okay) Then
+        Else
             'Get the entities selected after the OK button has been pressed
             Dim dSelMark As Integer
             Dim swSelMgr As Solid.SelectionMgr

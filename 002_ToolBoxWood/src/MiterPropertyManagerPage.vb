@@ -241,7 +241,7 @@ Public Class MiterPropertyManagerPage
 
         If Reason <> CInt(swPropertyManagerPageCloseReasons_e.swPropertyManagerPageClose_Okay) Then
             ClickedCancel = True
-        ElseIf Reason = CInt(swPropertyManagerPageCloseReasons_e.swPropertyManagerPageClose_Okay) Then
+        Else
             Dim swSelMgr As SelectionMgr = DirectCast(_swModel.SelectionManager, SelectionMgr)
             ' A box without exactly one face yields Nothing, which is passed to Process as it
             ' is.
