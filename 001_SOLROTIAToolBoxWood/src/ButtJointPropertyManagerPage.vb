@@ -97,7 +97,7 @@ Public Class ButtJointPropertyManagerPage
         pm_Page = _swApp.CreatePropertyManagerPage(buttJoint.Name, iCtrlType, Me, iErrors)
         ' If the page could not be created, the controls below stay Nothing and only the error
         ' message is shown.
-        If iErrors = 0 Then
+        If iErrors = swPropertyManagerPageStatus_e.swPropertyManagerPage_Okay Then
             '-- Add the groupbox
             sMessage = "Parameter"
             iCtrlType = swAddGroupBoxOptions_e.swGroupBoxOptions_Expanded + swAddGroupBoxOptions_e.swGroupBoxOptions_Visible
@@ -108,13 +108,13 @@ Public Class ButtJointPropertyManagerPage
             Dim iSseType As Integer = swPropertyManagerPageControlType_e.swControlType_Selectionbox
             Dim sCaption As String = "Ebene/Fläche/Oberfläche"
             pm_Selection = pm_Group.AddControl2(SelectionID, CShort(iSseType), "Fläche",
-                                          CShort(2), iCtrlType, sCaption)
+                                          CShort(swPropertyManagerPageControlLeftAlign_e.swControlAlign_Indent), iCtrlType, sCaption)
             ' The face box accepts faces or datum planes.
             Dim SelType = {swSelectType_e.swSelFACES, swSelectType_e.swSelDATUMPLANES}
             ' Only one entity is allowed, so OnClose reads just index 0 of this box.
             pm_Selection.SingleEntityOnly = True
             pm_Selection.AllowMultipleSelectOfSameEntity = False
-            pm_Selection.Height = ActiveXID
+            pm_Selection.Height = 15
             pm_Selection.SetSelectionFilters(SelType)
             ' An entity picked here cannot also land in the component box.
             pm_Selection.AllowSelectInMultipleBoxes = False
@@ -124,7 +124,7 @@ Public Class ButtJointPropertyManagerPage
             sCaption = "Komponente(n)"
 
             pm_Selection2 = pm_Group.AddControl2(Selection2ID, CShort(iSseType), "Komponenten",
-                                          CShort(2), iCtrlType, sCaption)
+                                          CShort(swPropertyManagerPageControlLeftAlign_e.swControlAlign_Indent), iCtrlType, sCaption)
             SelType = {swSelectType_e.swSelCOMPONENTS}
             pm_Selection2.SingleEntityOnly = False
             pm_Selection2.AllowMultipleSelectOfSameEntity = False
@@ -134,7 +134,7 @@ Public Class ButtJointPropertyManagerPage
             pm_GroupGap = pm_Page.AddGroupBox(GroupIDGap, "Spalt hinzufügen", swAddGroupBoxOptions_e.swGroupBoxOptions_Checkbox + swAddGroupBoxOptions_e.swGroupBoxOptions_Expanded + swAddGroupBoxOptions_e.swGroupBoxOptions_Visible)
             iCtrlType = swAddControlOptions_e.swControlOptions_Visible + swAddControlOptions_e.swControlOptions_Enabled
             pm_Number = pm_GroupGap.AddControl2(NumberID, CShort(swPropertyManagerPageControlType_e.swControlType_Numberbox), "Spalt",
-                                       CShort(2), iCtrlType, "Spalt")
+                                       CShort(swPropertyManagerPageControlLeftAlign_e.swControlAlign_Indent), iCtrlType, "Spalt")
             ' Lengths are in metres. The gap ranges from -100 mm to 100 mm inclusive, stepping
             ' 1 mm, 10 mm fast and 0.1 mm slow.
             pm_Number.SetRange2(swNumberboxUnitType_e.swNumberBox_Length, -0.1, 0.1, True, 1 / 1000, 10 / 1000, 1 / 10000)

@@ -187,11 +187,11 @@ Public Class CreatePlatesPropertyManagerPage
             _retListFaces.Clear()
             If _pmSelection.ItemCount > 0 Then
                 ' SelectionIndex turns the box's 0-based item into the selection manager index.
-                ' The mark argument 1 equals CSelectionMark.
+                ' It is read together with CSelectionMark.
                 For i = 0 To _pmSelection.ItemCount - 1
                     ' Entries that are not faces are skipped, which is where non-face selections
                     ' get filtered out.
-                    Dim face As Face2 = TryCast(swSelMgr.GetSelectedObject6(_pmSelection.SelectionIndex(i), 1), Face2)
+                    Dim face As Face2 = TryCast(swSelMgr.GetSelectedObject6(_pmSelection.SelectionIndex(i), CSelectionMark), Face2)
                     If Not face Is Nothing Then
                         _retListFaces.Add(face)
                     End If

@@ -133,7 +133,7 @@ Public Class MiterPropertyManagerPage
             ctrlType = CInt(swPropertyManagerPageControlType_e.swControlType_Selectionbox)
             s1 = "Fläche 1"
             s2 = "Fläche 2"
-            alignType = 2
+            alignType = swPropertyManagerPageControlLeftAlign_e.swControlAlign_Indent
             iOpts = CInt((swAddControlOptions_e.swControlOptions_Enabled) Or (swAddControlOptions_e.swControlOptions_Visible))
             s = "Erste Fläche"
 
@@ -179,7 +179,7 @@ Public Class MiterPropertyManagerPage
             'Add a combo box to the Gab group
             ctrlType = CInt(swPropertyManagerPageControlType_e.swControlType_Combobox)
             c1 = "Art des Spaltes"
-            alignType = 2
+            alignType = swPropertyManagerPageControlLeftAlign_e.swControlAlign_Indent
             iOpts = CInt((swAddControlOptions_e.swControlOptions_Enabled) Or (swAddControlOptions_e.swControlOptions_Visible))
             s = "Art des Spaltes"
             pm_Combo =
@@ -200,8 +200,8 @@ Public Class MiterPropertyManagerPage
             'Add a control that allows you to change dimension values
             iOpts = CInt((swAddControlOptions_e.swControlOptions_Enabled) Or (swAddControlOptions_e.swControlOptions_Visible))
 
-            pm_Number = CType(pm_GroupGap.AddControl2(NumberID, CInt(swPropertyManagerPageControlType_e.swControlType_Numberbox), "Spalt", 2, iOpts, "Spalt"), PropertyManagerPageNumberbox)
-            pm_Number2 = CType(pm_GroupGap.AddControl2(NumberID2, CInt(swPropertyManagerPageControlType_e.swControlType_Numberbox), "Spalt2", 2, iOpts, "Spalt2"), PropertyManagerPageNumberbox)
+            pm_Number = CType(pm_GroupGap.AddControl2(NumberID, CInt(swPropertyManagerPageControlType_e.swControlType_Numberbox), "Spalt", swPropertyManagerPageControlLeftAlign_e.swControlAlign_Indent, iOpts, "Spalt"), PropertyManagerPageNumberbox)
+            pm_Number2 = CType(pm_GroupGap.AddControl2(NumberID2, CInt(swPropertyManagerPageControlType_e.swControlType_Numberbox), "Spalt2", swPropertyManagerPageControlLeftAlign_e.swControlAlign_Indent, iOpts, "Spalt2"), PropertyManagerPageNumberbox)
 
             ' Length values are in metres. The range is -0.1 to 0.1 m, that is -100 to 100 mm,
             ' so a negative gap is accepted. The steps are 1 mm normal, 10 mm fast and 0.1 mm

@@ -116,12 +116,12 @@ Public Class ButtJointPropertyManagerPage
         If errors = CInt(swPropertyManagerPageStatus_e.swPropertyManagerPage_Okay) Then
             Dim ctrlType As String
             Dim caption As String
-            Dim groupId As Integer
+            Dim groupOptions As Integer
 
             'Create the first group of controls
             ctrlType = "Parameter"
-            groupId = BMPButtonID
-            pm_Group = pm_Page.AddGroupBox(GroupID, ctrlType, groupId)
+            groupOptions = CInt(swAddGroupBoxOptions_e.swGroupBoxOptions_Expanded Or swAddGroupBoxOptions_e.swGroupBoxOptions_Visible)
+            pm_Group = pm_Page.AddGroupBox(GroupID, ctrlType, groupOptions)
 
             Dim options1 As Integer = CInt((swAddControlOptions_e.swControlOptions_Visible Or swAddControlOptions_e.swControlOptions_Enabled))
 
@@ -129,9 +129,8 @@ Public Class ButtJointPropertyManagerPage
             ctrlType = "Fläche"
             caption = "Ebene/Fläche/Oberfläche"
 
-            Dim alignment As Integer = CInt((swControlAlign_e.swControlAlign_Indent))
+            Dim alignment As Integer = CInt(swPropertyManagerPageControlLeftAlign_e.swControlAlign_Indent)
 
-            groupId = SelectionID
             pm_Selection = pm_Group.AddControl2(SelectionID, CShort(swPropertyManagerPageControlType_e.swControlType_Selectionbox), ctrlType, CShort(alignment), options1, caption)
 
 
@@ -141,16 +140,15 @@ Public Class ButtJointPropertyManagerPage
             ' present.
             pm_Selection.SingleEntityOnly = True
             pm_Selection.AllowMultipleSelectOfSameEntity = False
-            pm_Selection.Height = ActiveXID
+            pm_Selection.Height = 15
             pm_Selection.SetSelectionFilters(filter)
             ' The same entity cannot sit in both boxes, so the target face can never appear in
             ' the component list.
             pm_Selection.AllowSelectInMultipleBoxes = False
 
             ctrlType = "Komponenten"
-            alignment = CInt((swControlAlign_e.swControlAlign_Indent))
+            alignment = CInt(swPropertyManagerPageControlLeftAlign_e.swControlAlign_Indent)
 
-            groupId = SelectionID
             caption = "Komponente(n)"
             pm_Selection2 = pm_Group.AddControl2(Selection2ID, CShort(swPropertyManagerPageControlType_e.swControlType_Selectionbox), ctrlType, CShort(alignment), options1, caption)
 
@@ -164,13 +162,12 @@ Public Class ButtJointPropertyManagerPage
             '********************** Spalt ***************************'
             'Create the second group of controls
             ctrlType = "Spalt hinzufügen"
-            ' For group boxes this argument carries style options rather than an id. Here the
-            ' gap group is visible, expanded and has a checkbox that OnGroupCheck and OnClose read.
-            groupId = CInt(swAddGroupBoxOptions_e.swGroupBoxOptions_Expanded Or swAddGroupBoxOptions_e.swGroupBoxOptions_Checkbox Or swAddGroupBoxOptions_e.swGroupBoxOptions_Visible)
-            pm_GroupGap = pm_Page.AddGroupBox(GroupIDGap, ctrlType, groupId)
+            ' The gap group is visible, expanded and has a checkbox that OnGroupCheck and OnClose
+            ' read.
+            groupOptions = CInt(swAddGroupBoxOptions_e.swGroupBoxOptions_Expanded Or swAddGroupBoxOptions_e.swGroupBoxOptions_Checkbox Or swAddGroupBoxOptions_e.swGroupBoxOptions_Visible)
+            pm_GroupGap = pm_Page.AddGroupBox(GroupIDGap, ctrlType, groupOptions)
 
-            groupId = SelectionID
-            pm_Number = pm_GroupGap.AddControl2(NumberID, CShort(swPropertyManagerPageControlType_e.swControlType_Numberbox), "Spalt", CShort(swControlAlign_e.swControlAlign_Indent), options1, "Spalt")
+            pm_Number = pm_GroupGap.AddControl2(NumberID, CShort(swPropertyManagerPageControlType_e.swControlType_Numberbox), "Spalt", CShort(swPropertyManagerPageControlLeftAlign_e.swControlAlign_Indent), options1, "Spalt")
             ' Units are metres. The range is -0.1 to 0.1 (±100 mm, limits inclusive), with a
             ' step of 0.001 (1 mm), a fast step of 0.01 and a slow step of 0.0001.
             pm_Number.SetRange2(CInt(swNumberboxUnitType_e.swNumberBox_Length), -0.1, 0.1, True, 0.001, 0.01, 0.0001)
@@ -291,7 +288,7 @@ Public Class ButtJointPropertyManagerPage
         ' Set the focus to the selection box after a selection has been made if another
         ' selection box has a selection
         If (Count > 0) Then
-            If (Id = 3) Then
+            If (Id = SelectionID) Then
                 pm_Selection2.SetSelectionFocus()
             End If
         End If

@@ -179,10 +179,10 @@ Public Class CreatePlatesPropertyManagerPage
             ' A pinned page is confirmed again on the same instance: only this confirmation's faces count.
             _retListFaces.Clear()
             If _pmSelection.ItemCount > 0 Then
-                ' Selection box items are 0-based. SelectionIndex is read together with mark 1,
-                ' which must stay equal to CSelectionMark.
+                ' Selection box items are 0-based. SelectionIndex is read together with
+                ' CSelectionMark.
                 For i = 0 To _pmSelection.ItemCount - 1
-                    Dim face As Face2 = TryCast(selMgr.GetSelectedObject6(_pmSelection.SelectionIndex(i), 1), Face2)
+                    Dim face As Face2 = TryCast(selMgr.GetSelectedObject6(_pmSelection.SelectionIndex(i), CSelectionMark), Face2)
                     If face IsNot Nothing Then
                         _retListFaces.Add(face)
                     End If

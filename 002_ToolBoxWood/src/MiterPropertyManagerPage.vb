@@ -32,7 +32,7 @@ Public Class MiterPropertyManagerPage
     Private pm_Slider As PropertyManagerPageSlider
     Private pm_Button As PropertyManagerPageButton
     Private pm_BMPButton As PropertyManagerPageBitmapButton
-    Private pm_BMPButton2 As PropertyManagerPageBitmapButton ' $NUMERIC 
+    Private pm_BMPButton2 As PropertyManagerPageBitmapButton
     Private pm_Bitmap As PropertyManagerPageBitmap
     Private pm_ActiveX As PropertyManagerPageActiveX
 
@@ -40,23 +40,23 @@ Public Class MiterPropertyManagerPage
     ''' IDs tell the callbacks which control fired. OnGroupCheck and OnSelectionboxListChanged
     ''' compare against GroupIDGap and SelectionID, so each ID must stay unique on the page.
     ''' </summary>
-    Private Const GroupID As Integer = 1 ' $NUMERIC 
-    Private Const GroupIDGap As Integer = 17 ' $NUMERIC 
-    Private Const LabelID As Integer = 2 ' $NUMERIC 
-    Private Const SelectionID As Integer = 3 ' $NUMERIC 
-    Private Const ComboID As Integer = 4 ' $NUMERIC 
-    Private Const ListID As Integer = 5 ' $NUMERIC 
-    Private Const Selection2ID As Integer = 6 ' $NUMERIC 
-    Private Const NumberID As Integer = 7 ' $NUMERIC 
-    Private Const NumberID2 As Integer = 16 ' $NUMERIC 
-    Private Const RadioID As Integer = 8 ' $NUMERIC 
-    Private Const SliderID As Integer = 9 ' $NUMERIC 
-    Private Const TabID As Integer = 10 ' $NUMERIC 
-    Private Const ButtonID As Integer = 11 ' $NUMERIC 
-    Private Const BMPButtonID As Integer = 12 ' $NUMERIC 
-    Private Const BMPButtonID2 As Integer = 13 ' $NUMERIC 
-    Private Const BitmapID As Integer = 14 ' $NUMERIC 
-    Private Const ActiveXID As Integer = 15 ' $NUMERIC 
+    Private Const GroupID As Integer = 1
+    Private Const GroupIDGap As Integer = 17
+    Private Const LabelID As Integer = 2
+    Private Const SelectionID As Integer = 3
+    Private Const ComboID As Integer = 4
+    Private Const ListID As Integer = 5
+    Private Const Selection2ID As Integer = 6
+    Private Const NumberID As Integer = 7
+    Private Const NumberID2 As Integer = 16
+    Private Const RadioID As Integer = 8
+    Private Const SliderID As Integer = 9
+    Private Const TabID As Integer = 10
+    Private Const ButtonID As Integer = 11
+    Private Const BMPButtonID As Integer = 12
+    Private Const BMPButtonID2 As Integer = 13
+    Private Const BitmapID As Integer = 14
+    Private Const ActiveXID As Integer = 15
 
     ''' <summary>
     ''' Mark values given to the first two preselected objects in Show.
@@ -144,13 +144,13 @@ Public Class MiterPropertyManagerPage
             Dim filters() As swSelectType_e = {swSelectType_e.swSelFACES}
             pm_Selection.SingleEntityOnly = True
             pm_Selection.AllowMultipleSelectOfSameEntity = False
-            pm_Selection.Height = ActiveXID
+            pm_Selection.Height = 15
             pm_Selection.SetSelectionFilters(filters)
 
             pm_Selection.AllowSelectInMultipleBoxes = False
             pm_Selection2.SingleEntityOnly = True
             pm_Selection2.AllowMultipleSelectOfSameEntity = False
-            pm_Selection2.Height = ActiveXID
+            pm_Selection2.Height = 15
             pm_Selection2.SetSelectionFilters(filters)
             '-----------------
             'Grup Gap
@@ -173,7 +173,7 @@ Public Class MiterPropertyManagerPage
             If pm_Combo IsNot Nothing Then
                 ' Two slots, filled by GapStyle_e value so item index and enum value agree.
                 Dim items(1) As String
-                pm_Combo.Height = ActiveXID
+                pm_Combo.Height = 15
                 items(CInt(GapStyle_e.GapStyle_mid)) = "Mittig"
                 items(CInt(GapStyle_e.GapStyle_notMid)) = "Nicht mittig"
                 pm_Combo.AddItems(items)

@@ -86,12 +86,6 @@ Namespace SolidWorks.Interop.swconst
         swRefPlaneReferenceConstraint_OptionFlip = 256
     End Enum
 
-    Public Enum swRefPlaneReferenceConstraint_e
-        swRefPlaneReferenceConstraint_Distance = 8
-        swRefPlaneReferenceConstraint_MidPlane = 128
-        swRefPlaneReferenceConstraint_OptionFlip = 256
-    End Enum
-
     Public Enum swRebuildOnActivation_e
         swDontRebuildActiveDoc = 1
     End Enum
@@ -126,10 +120,6 @@ Namespace SolidWorks.Interop.swconst
     End Enum
 
     Public Enum swPropertyManagerPageControlLeftAlign_e
-        swControlAlign_Indent = 2
-    End Enum
-
-    Public Enum swControlAlign_e
         swControlAlign_Indent = 2
     End Enum
 

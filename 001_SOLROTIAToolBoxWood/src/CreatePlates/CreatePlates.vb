@@ -262,7 +262,7 @@ Namespace CreatePlates
                     Dim swPropType As SolidWorks.Interop.swconst.swCustomInfoType_e = SolidWorks.Interop.swconst.swCustomInfoType_e.swCustomInfoText
                     Dim propName As String = "Dicke"
 
-                    Dim propErrString As Long = swCustomPropManager.Add3(propName, swPropType, swExpression, 1)
+                    Dim propErrString As Long = swCustomPropManager.Add3(propName, swPropType, swExpression, swCustomPropertyAddOption_e.swCustomPropertyDeleteAndAdd)
                     ' Back to assembly level, so the next face is handled from the assembly.
                     swAssy.EditAssembly()
 

@@ -164,7 +164,7 @@ Namespace CreatePlates
 
                     ' This plane exists only to provide a dimension D1. It is deleted again after
                     ' the extrusion.
-                    Dim swRefPlane1 As Solid.RefPlane = CType(swModel.FeatureManager.InsertRefPlane(8, 0.019, 0, 0.0, 0, 0.0), Solid.RefPlane)
+                    Dim swRefPlane1 As Solid.RefPlane = CType(swModel.FeatureManager.InsertRefPlane(swRefPlaneReferenceConstraints_e.swRefPlaneReferenceConstraint_Distance, 0.019, 0, 0.0, 0, 0.0), Solid.RefPlane)
                     Dim NamePlane2 As String = swModel.GetEntityName(swRefPlane1)
 
                     Dim myDim As Solid.Dimension = swModel.Parameter(String.Format("D1@{0}@{1}", NamePlane2, component.Name))

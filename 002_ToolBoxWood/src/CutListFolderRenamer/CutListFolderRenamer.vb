@@ -178,7 +178,7 @@ Namespace CutListFolderRenamer
 
                 For Each listItem In CutListFolders
                     listItem.Index = count
-                    While fm.IsNameUsed(1, listItem.NewFeatureName)
+                    While fm.IsNameUsed(swNameType_e.swFeatureName, listItem.NewFeatureName)
                         count += 1
                         listItem.Index = count
                     End While

@@ -142,7 +142,7 @@ Public Class Miter
                     Next
 
                     ' Insert the reference plane
-                    reference = DirectCast(swModel.FeatureManager.InsertRefPlane(swRefPlaneReferenceConstraint_e.swRefPlaneReferenceConstraint_MidPlane, 0.0#, swRefPlaneReferenceConstraint_e.swRefPlaneReferenceConstraint_MidPlane, 0.0#, 0, 0.0), RefPlane) 'Offset 0
+                    reference = DirectCast(swModel.FeatureManager.InsertRefPlane(swRefPlaneReferenceConstraints_e.swRefPlaneReferenceConstraint_MidPlane, 0.0#, swRefPlaneReferenceConstraints_e.swRefPlaneReferenceConstraint_MidPlane, 0.0#, 0, 0.0), RefPlane) 'Offset 0
 
                     If reference Is Nothing Then
                         context.IoService.SendMessage("Referenzebene konnte nicht eingefügt werden.", Me.Name)
@@ -317,7 +317,7 @@ Public Class Miter
         ' gap, so a positive gap shifts the plane toward the part's center of mass and a negative
         ' one away from it. A center of mass lying on the plane never reverses.
         If (reflectedMathPoint.ArrayData(2) < 0 And gap > 0) Or (reflectedMathPoint.ArrayData(2) > 0 And gap < 0) Then
-            reverseFlag = 256
+            reverseFlag = swRefPlaneReferenceConstraints_e.swRefPlaneReferenceConstraint_OptionFlip
         Else
             reverseFlag = 0
         End If
@@ -328,7 +328,7 @@ Public Class Miter
         Dim refPlaneEntOffset As Entity
         ' Only Math.Abs(gap) is passed as the distance; the direction comes from reverseFlag
         ' alone. Example: gap -0.002 gives distance 0.002 on the side picked above.
-        refPlaneEntOffset = swModel.FeatureManager.InsertRefPlane(8 + reverseFlag, Math.Abs(gap), 0, 0.0, 0, 0.0)
+        refPlaneEntOffset = swModel.FeatureManager.InsertRefPlane(swRefPlaneReferenceConstraints_e.swRefPlaneReferenceConstraint_Distance + reverseFlag, Math.Abs(gap), 0, 0.0, 0, 0.0)
         ' Hides the mid-plane once the offset plane exists, so only the cutting plane stays
         ' visible.
         refPlaneEnt.Select4(True, Nothing)
