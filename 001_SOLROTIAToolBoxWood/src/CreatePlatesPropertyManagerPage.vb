@@ -59,7 +59,7 @@ Public Class CreatePlatesPropertyManagerPage
         ' Austragungsrichtung: genau eine Option ist gewählt.
         _pmGroupDirectionOfDischarge = _pmPage.AddGroupBox(CGroupDirectionOfDischargeID, "Austragungsrichtung", groupOptions)
         _pmDirectionOfDischargeIn = _pmGroupDirectionOfDischarge.AddControl2(CDirectionOfDischargeInId, swPropertyManagerPageControlType_e.swControlType_Option, "Nach innen", alignment, controlOptions, "Nach innen")
-        _pmDirectionOfDischargeOut = _pmGroupDirectionOfDischarge.AddControl2(CDirectionOfDischargeInOut, swPropertyManagerPageControlType_e.swControlType_Option, "Nach außen", alignment, controlOptions, "Nach außen")
+        _pmDirectionOfDischargeOut = _pmGroupDirectionOfDischarge.AddControl2(CDirectionOfDischargeOutId, swPropertyManagerPageControlType_e.swControlType_Option, "Nach außen", alignment, controlOptions, "Nach außen")
     End Sub
 #End Region
 
@@ -100,7 +100,7 @@ Public Class CreatePlatesPropertyManagerPage
 
     Const CGroupDirectionOfDischargeID = 13
     Const CDirectionOfDischargeInId = 14
-    Const CDirectionOfDischargeInOut = 15
+    Const CDirectionOfDischargeOutId = 15
 
 #End Region
 

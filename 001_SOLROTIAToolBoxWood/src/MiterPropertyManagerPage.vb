@@ -118,29 +118,29 @@ Public Class MiterPropertyManagerPage
             'swPropertyManagerOptions_OkayButton 	You want an OK (or Yes) button on your page.
 
             'Create the group box, specifying a unique Id, the group box name and visible and expandable status
-            Dim c1 As String = "Parameter"
+            Dim caption As String = "Parameter"
             Dim iOpts As Integer
 
             iOpts = CInt((swAddGroupBoxOptions_e.swGroupBoxOptions_Visible) Or (swAddGroupBoxOptions_e.swGroupBoxOptions_Expanded))
-            pm_Group = pm_Page.AddGroupBox(GroupID, (c1), (iOpts))
-            Dim s1 As String
-            Dim s2 As String
+            pm_Group = pm_Page.AddGroupBox(GroupID, caption, iOpts)
+            Dim caption1 As String
+            Dim caption2 As String
             Dim ctrlType As Integer
             Dim alignType As Integer
-            Dim s As String
+            Dim tip As String
 
             'Add a selectionboxcontrol to the group
             ctrlType = CInt(swPropertyManagerPageControlType_e.swControlType_Selectionbox)
-            s1 = "Fläche 1"
-            s2 = "Fläche 2"
+            caption1 = "Fläche 1"
+            caption2 = "Fläche 2"
             alignType = swPropertyManagerPageControlLeftAlign_e.swControlAlign_Indent
             iOpts = CInt((swAddControlOptions_e.swControlOptions_Enabled) Or (swAddControlOptions_e.swControlOptions_Visible))
-            s = "Erste Fläche"
+            tip = "Erste Fläche"
 
             ' OnSelectionboxListChanged tells the two boxes apart by SelectionID.
-            pm_Selection = CType(pm_Group.AddControl2(SelectionID, ctrlType, s1, alignType, iOpts, s), PropertyManagerPageSelectionbox)
-            s = "Zweite Fläche"
-            pm_Selection2 = CType(pm_Group.AddControl2(Selection2ID, ctrlType, s2, alignType, iOpts, s), PropertyManagerPageSelectionbox)
+            pm_Selection = CType(pm_Group.AddControl2(SelectionID, ctrlType, caption1, alignType, iOpts, tip), PropertyManagerPageSelectionbox)
+            tip = "Zweite Fläche"
+            pm_Selection2 = CType(pm_Group.AddControl2(Selection2ID, ctrlType, caption2, alignType, iOpts, tip), PropertyManagerPageSelectionbox)
 
 
             'Set the entities to be selected as the box for this select box
@@ -169,22 +169,22 @@ Public Class MiterPropertyManagerPage
 
 
             'Add the Gap Group Box
-            c1 = "Spalt hinzufügen"
+            caption = "Spalt hinzufügen"
             ' The Checkbox option puts a tick box on the group header. Its state raises
             ' OnGroupCheck and is read as Checked in OnClose.
             iOpts = CInt((swAddGroupBoxOptions_e.swGroupBoxOptions_Checkbox) Or (swAddGroupBoxOptions_e.swGroupBoxOptions_Visible))
-            pm_GroupGap = pm_Page.AddGroupBox(GroupIDGap, (c1), (iOpts))
+            pm_GroupGap = pm_Page.AddGroupBox(GroupIDGap, caption, iOpts)
 
 
             'Add a combo box to the Gab group
             ctrlType = CInt(swPropertyManagerPageControlType_e.swControlType_Combobox)
-            c1 = "Art des Spaltes"
+            caption = "Art des Spaltes"
             alignType = swPropertyManagerPageControlLeftAlign_e.swControlAlign_Indent
             iOpts = CInt((swAddControlOptions_e.swControlOptions_Enabled) Or (swAddControlOptions_e.swControlOptions_Visible))
-            s = "Art des Spaltes"
+            tip = "Art des Spaltes"
             pm_Combo =
                 CType(
-                    pm_GroupGap.AddControl2(ComboID, ctrlType, c1, alignType, iOpts, s), PropertyManagerPageCombobox)
+                    pm_GroupGap.AddControl2(ComboID, ctrlType, caption, alignType, iOpts, tip), PropertyManagerPageCombobox)
 
             If Not (pm_Combo Is Nothing) Then
                 pm_Combo.Height = 15

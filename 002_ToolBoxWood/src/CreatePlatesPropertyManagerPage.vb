@@ -41,7 +41,7 @@ Public Class CreatePlatesPropertyManagerPage
 
     ' Items ids for CGroupDirectionOfDischarge
     Const CDirectionOfDischargeInId As Integer = 14
-    Const CDirectionOfDischargeInOut As Integer = 15
+    Const CDirectionOfDischargeOutId As Integer = 15
 
 #End Region 'Konstante
 
@@ -85,7 +85,7 @@ Public Class CreatePlatesPropertyManagerPage
         ' Direction of the extrusion: exactly one option is checked.
         _pmGroupDirectionOfDischarge = _pmPage.AddGroupBox(CGroupDirectionOfDischargeID, "Austragungsrichtung", groupOptions)
         _pmDirectionOfDischargeIn = _pmGroupDirectionOfDischarge.AddControl2(CDirectionOfDischargeInId, CShort(swPropertyManagerPageControlType_e.swControlType_Option), "Nach innen", alignment, controlOptions, "Nach innen")
-        _pmDirectionOfDischargeOut = _pmGroupDirectionOfDischarge.AddControl2(CDirectionOfDischargeInOut, CShort(swPropertyManagerPageControlType_e.swControlType_Option), "Nach außen", alignment, controlOptions, "Nach außen")
+        _pmDirectionOfDischargeOut = _pmGroupDirectionOfDischarge.AddControl2(CDirectionOfDischargeOutId, CShort(swPropertyManagerPageControlType_e.swControlType_Option), "Nach außen", alignment, controlOptions, "Nach außen")
     End Sub
 
 #End Region 'Constructor

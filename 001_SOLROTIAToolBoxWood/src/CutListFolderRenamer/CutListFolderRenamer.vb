@@ -220,20 +220,20 @@ Namespace CutListFolderRenamer
 
         Private Function GetCustomProperty(swCustPropMgr As CustomPropertyManager, swCustPropMgrConf As CustomPropertyManager, name As String) As String
 
-            Dim resolvedValue As String = String.Empty
             Dim propertyValue As String = String.Empty
-            Dim b As Boolean
+            Dim resolvedValue As String = String.Empty
+            Dim wasResolved As Boolean
 
             ' A non-empty configuration value wins, and the document-level value is read only
-            ' otherwise. The unresolved text is returned, not resolvedValue. The result is empty
-            ' if neither manager has the property.
-            swCustPropMgrConf.Get5(name, False, resolvedValue, propertyValue, b)
-            If String.IsNullOrEmpty(propertyValue) Then
-                swCustPropMgr.Get5(name, False, resolvedValue, propertyValue, b)
+            ' otherwise. The resolved value is returned. The result is empty if neither manager
+            ' has the property.
+            swCustPropMgrConf.Get5(name, False, propertyValue, resolvedValue, wasResolved)
+            If String.IsNullOrEmpty(resolvedValue) Then
+                swCustPropMgr.Get5(name, False, propertyValue, resolvedValue, wasResolved)
             End If
 
 
-            Return propertyValue
+            Return resolvedValue
         End Function
 
     End Class

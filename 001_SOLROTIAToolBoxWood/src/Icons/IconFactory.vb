@@ -176,13 +176,13 @@ Namespace Icons
             Dim biMap As Bitmap = Nothing
             Try
                 Dim width As Integer = 0 'Bitmap width
-                Dim hight As Integer = resolution 'Bitmap hight
+                Dim height As Integer = resolution 'Bitmap height
                 For Each icon As IconSolrotia In iconList
                     Dim biMapTemp As Bitmap = icon.GetBitmap(resolution)
                     ' The strip is the sum of the icon widths wide and resolution high, so three
                     ' 20 px icons give 60×20.
                     width += biMapTemp.Width
-                    hight = resolution
+                    height = resolution
                     biMapList.Add(biMapTemp)
                     ' The index is the icon's position in the strip. A duplicate id keeps its
                     ' first index but still takes a slot.
@@ -192,7 +192,7 @@ Namespace Icons
 
                 ' An empty list gives width 0. The Bitmap constructor rejects that, so the catch
                 ' returns "".
-                biMap = New Bitmap(width, hight)
+                biMap = New Bitmap(width, height)
                 Using graphic As Graphics = Graphics.FromImage(biMap)
                     Dim xLoc As Integer = 0
                     For Each item As Bitmap In biMapList

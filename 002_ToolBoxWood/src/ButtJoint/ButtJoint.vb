@@ -73,8 +73,8 @@ Public Class ButtJoint
         ' current settings.
         If Not String.IsNullOrEmpty(xml) Then
             Dim sr As New StringReader(xml)
-            Dim myMarerialSerializer As New XmlSerializer(_settings.GetType)
-            _settings = myMarerialSerializer.Deserialize(sr)
+            Dim mySerializer As New XmlSerializer(_settings.GetType)
+            _settings = mySerializer.Deserialize(sr)
             sr.Close()
         End If
     End Sub

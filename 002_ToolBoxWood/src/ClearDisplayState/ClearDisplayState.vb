@@ -161,15 +161,15 @@ Public Class ClearDisplayState
             Dim fails As New List(Of String)
             Dim hasBodies As Boolean = False
 
-            For Each itmfailedToClear In items
-                Dim part As PartDoc = DirectCast(itmfailedToClear, PartDoc)
+            For Each partModel In items
+                Dim part As PartDoc = DirectCast(partModel, PartDoc)
 
                 If Not isPart Then
                     Dim Errors As Integer = 0
 
                     ' The part has to be active before its display states are removed. Rebuilding
                     ' is suppressed to save time, and the returned error code is not checked.
-                    context.SwApp.ActivateDoc3(itmfailedToClear.GetTitle(), False, swRebuildOnActivation_e.swDontRebuildActiveDoc, Errors)
+                    context.SwApp.ActivateDoc3(partModel.GetTitle(), False, swRebuildOnActivation_e.swDontRebuildActiveDoc, Errors)
                 End If
 
                 Dim bodies As Object = part.GetBodies2(swBodyType_e.swAllBodies, False)
@@ -183,12 +183,12 @@ Public Class ClearDisplayState
                     If Not part.RemoveAllDisplayStates() Then
                         ' A failure is recorded by title and reported after the loop instead of
                         ' stopping the run.
-                        fails.Add(itmfailedToClear.GetTitle)
+                        fails.Add(partModel.GetTitle)
                     End If
                 End If
 
                 If Not isPart Then
-                    context.SwApp.CloseDoc(itmfailedToClear.GetTitle)
+                    context.SwApp.CloseDoc(partModel.GetTitle)
                 End If
             Next
 

@@ -126,9 +126,9 @@ Namespace CreatePlates
 
                     swModelDocExt.RunCommand(169, "")
 
-                    Dim sketch As Solid.Face2 = Nothing
+                    Dim swFace As Solid.Face2 = Nothing
                     Dim component As Solid.Component2 = Nothing
-                    Dim lError As Long = swAssy.InsertNewVirtualPart(sketch, component)
+                    Dim lError As Long = swAssy.InsertNewVirtualPart(swFace, component)
                     component.Select(False)
 
                     Dim errors As Integer = 0

@@ -128,10 +128,10 @@ Namespace CutListFolderRenamer
                 Dim dicBodies = New Dictionary(Of String, Body2)
                 Dim swBodies As Object = swPartDoc.GetBodies2(CInt(swBodyType_e.swAllBodies), False)
                 For i As Integer = 0 To UBound(swBodies)
-                    Dim swBodie As Body2 = DirectCast(swBodies(i), Body2)
+                    Dim swBody As Body2 = DirectCast(swBodies(i), Body2)
                     ' Body names are the lookup key. Two bodies with the same name make Add throw,
                     ' which stops the run in the Catch.
-                    dicBodies.Add(swBodie.Name, swBodie)
+                    dicBodies.Add(swBody.Name, swBody)
                 Next
 
                 Dim CutListFolders As New List(Of CutlistFolder)

@@ -28,8 +28,8 @@ Public Class CutlistFolder
             For i = 1 To _settings.Digits
                 strDigits = strDigits & "0"
             Next
-            Dim dblIndex = Index + _settings.FirstIndex - 1
-            Return dblIndex.ToString(strDigits)
+            Dim intIndex = Index + _settings.FirstIndex - 1
+            Return intIndex.ToString(strDigits)
         End Get
     End Property
 
@@ -44,10 +44,10 @@ Public Class CutlistFolder
 
 
     Public Sub Rename()
-        Dim strPath = "."
+        Dim strSeparator = "."
         ' Bodies are numbered from 1 after a dot, e.g. "Board011.1" and "Board011.2".
         For i = 1 To _bodies.Count
-            _bodies(i - 1).Name = String.Format("{0}{1}{2}", NewFeatureName, strPath, i.ToString)
+            _bodies(i - 1).Name = String.Format("{0}{1}{2}", NewFeatureName, strSeparator, i.ToString)
         Next
 
         _feat.Name = NewFeatureName

@@ -78,9 +78,9 @@ Public Class UnhideSketchPlane
         If Not String.IsNullOrEmpty(xml) Then
             'Einstellungen einlesen
             Dim sr As New System.IO.StringReader(xml)
-            Dim myMarerialSerializer As New Xml.Serialization.XmlSerializer(_settings.GetType)
+            Dim mySerializer As New Xml.Serialization.XmlSerializer(_settings.GetType)
             ' Malformed XML makes Deserialize throw, and the exception reaches the caller.
-            _settings = myMarerialSerializer.Deserialize(sr)
+            _settings = mySerializer.Deserialize(sr)
             sr.Close()
         End If
 
@@ -89,8 +89,8 @@ Public Class UnhideSketchPlane
     Function SaveSettingsXml() As String Implements IToolBoxWood.SaveSettingsXml
         'Einstellungen als String serialisieren
         Dim sw As New System.IO.StringWriter
-        Dim myMarerialSerializer As New Xml.Serialization.XmlSerializer(_settings.GetType)
-        myMarerialSerializer.Serialize(sw, _settings)
+        Dim mySerializer As New Xml.Serialization.XmlSerializer(_settings.GetType)
+        mySerializer.Serialize(sw, _settings)
         sw.Close()
         ' The text is still readable after Close because StringWriter keeps its buffer.
         Return sw.ToString

@@ -309,14 +309,14 @@ Public Class Miter
         Dim swMathPoint As MathPoint = swMathUtil.CreatePoint(dCoM)
         ' The inverse transform maps the point from model space into the plane's local
         ' coordinates.
-        Dim reflectedMathPoint = DirectCast(swMathPoint.MultiplyTransform(swRefPlane.Transform.Inverse), MathPoint)
+        Dim localMathPoint = DirectCast(swMathPoint.MultiplyTransform(swRefPlane.Transform.Inverse), MathPoint)
 
         Dim reverseFlag As Integer
         ' Transformed into the plane's own frame, the center of mass's z value is its signed
         ' distance along the plane normal. The flag is set when that sign differs from the sign of
         ' gap, so a positive gap shifts the plane toward the part's center of mass and a negative
         ' one away from it. A center of mass lying on the plane never reverses.
-        If (reflectedMathPoint.ArrayData(2) < 0 And gap > 0) Or (reflectedMathPoint.ArrayData(2) > 0 And gap < 0) Then
+        If (localMathPoint.ArrayData(2) < 0 And gap > 0) Or (localMathPoint.ArrayData(2) > 0 And gap < 0) Then
             reverseFlag = swRefPlaneReferenceConstraints_e.swRefPlaneReferenceConstraint_OptionFlip
         Else
             reverseFlag = 0
