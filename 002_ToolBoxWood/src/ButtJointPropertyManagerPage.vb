@@ -107,7 +107,7 @@ Public Class ButtJointPropertyManagerPage
         Dim name As String = buttJoint.Name
         Dim errors As Integer
 
-        Dim options As Integer = CInt((swPropertyManagerPageOptions_e.swPropertyManagerOptions_OkayButton Or swPropertyManagerPageOptions_e.swPropertyManagerOptions_CancelButton Or swPropertyManagerPageOptions_e.swPropertyManagerOptions_LockedPage Or swPropertyManagerPageOptions_e.swPropertyManagerOptions_PushpinButton))
+        Dim options As Integer = CInt(swPropertyManagerPageOptions_e.swPropertyManagerOptions_OkayButton Or swPropertyManagerPageOptions_e.swPropertyManagerOptions_CancelButton Or swPropertyManagerPageOptions_e.swPropertyManagerOptions_LockedPage Or swPropertyManagerPageOptions_e.swPropertyManagerOptions_PushpinButton)
 
         ' The page is created once per instance with this object as its handler. The controls
         ' are built only when errors reports Okay.
@@ -123,7 +123,7 @@ Public Class ButtJointPropertyManagerPage
             groupOptions = CInt(swAddGroupBoxOptions_e.swGroupBoxOptions_Expanded Or swAddGroupBoxOptions_e.swGroupBoxOptions_Visible)
             pm_Group = pm_Page.AddGroupBox(GroupID, ctrlType, groupOptions)
 
-            Dim options1 As Integer = CInt((swAddControlOptions_e.swControlOptions_Visible Or swAddControlOptions_e.swControlOptions_Enabled))
+            Dim options1 As Integer = CInt(swAddControlOptions_e.swControlOptions_Visible Or swAddControlOptions_e.swControlOptions_Enabled)
 
 
             ctrlType = "Fläche"

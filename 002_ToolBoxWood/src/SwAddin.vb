@@ -54,7 +54,7 @@ Partial Public Class SwAddin
 
             ' This must come before any command is created, because the callback strings such as
             ' "RunAddin(guid)" and "EnableMenuEntry" are resolved as methods on this object.
-            CType(_swApp, ISldWorks).SetAddinCallbackInfo(0, Me, _addinID)
+            _swApp.SetAddinCallbackInfo(0, Me, _addinID)
 
             _ioService = New IoService(SwApp)
 
@@ -64,7 +64,7 @@ Partial Public Class SwAddin
             LoadAddins(_listAddins)
             _settings = Settings.LoadSettings(_listAddins)
 
-            _cmdMgr = CType(_swApp, ISldWorks).GetCommandManager(_addinID)
+            _cmdMgr = _swApp.GetCommandManager(_addinID)
             AddCommandMgr()
 
             Dim success = True
@@ -84,9 +84,9 @@ Partial Public Class SwAddin
 
     Private Function ValidSwxVersion(minVersion As String, maxVersion As String) As Boolean
         Dim swVersion As Version = Nothing
-        If Not Version.TryParse(DirectCast(_swApp, ISldWorks).RevisionNumber(), swVersion) Then
+        If Not Version.TryParse(_swApp.RevisionNumber(), swVersion) Then
             'try for beta version
-            Dim swRev = CType(SwApp, ISldWorks).RevisionNumber()
+            Dim swRev = SwApp.RevisionNumber()
             ' If the revision string does not parse, it falls back to the major number minus one
             ' plus ".999.999". For example, a major "32" becomes 31.999.999, so it is checked as
             ' the last build of the previous major. A non-numeric first segment makes CInt throw.
@@ -358,7 +358,7 @@ Partial Public Class SwAddin
     End Function
 
     Public Function EnableMenuEntryAssembly() As Integer
-        Dim doc As ModelDoc2 = CType(_swApp, ISldWorks).ActiveDoc
+        Dim doc As ModelDoc2 = _swApp.ActiveDoc
         Dim isEnabled As Integer = 0
 
         If doc IsNot Nothing AndAlso doc.[GetType]() = CInt(swDocumentTypes_e.swDocASSEMBLY) Then
@@ -369,7 +369,7 @@ Partial Public Class SwAddin
     End Function
 
     Public Function EnableMenuEntryPart() As Integer
-        Dim doc As ModelDoc2 = CType(_swApp, ISldWorks).ActiveDoc
+        Dim doc As ModelDoc2 = _swApp.ActiveDoc
         Dim isEnabled As Integer = 0
 
         If doc IsNot Nothing AndAlso doc.[GetType]() = CInt(swDocumentTypes_e.swDocPART) Then
@@ -439,7 +439,7 @@ Partial Public Class SwAddin
 
         Dim item = _listAddins.FirstOrDefault(Function(x) x.Guid.Equals(guid))
         If item IsNot Nothing Then
-            Dim doc As ModelDoc2 = CType(_swApp, ISldWorks).ActiveDoc
+            Dim doc As ModelDoc2 = _swApp.ActiveDoc
 
             If doc Is Nothing Then
                 If (item.DocumentsEnabled And IToolBoxWood.Document.None) <> 0 Then

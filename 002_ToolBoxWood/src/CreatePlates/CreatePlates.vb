@@ -114,8 +114,8 @@ Namespace CreatePlates
                 Dim swModelDocExt As Solid.ModelDocExtension = swModel.Extension
                 ' The root component name forms the last part of the "feature@component@root"
                 ' paths used by SelectByID2.
-                Dim swRootComponent As Solid.Component2 = CType(CType(swModel, Solid.IModelDoc2).ConfigurationManager.ActiveConfiguration, Solid.Configuration).GetRootComponent3(True)
-                Dim swSelMgr As Solid.SelectionMgr = CType(swModel, Solid.IModelDoc2).SelectionManager
+                Dim swRootComponent As Solid.Component2 = swModel.ConfigurationManager.ActiveConfiguration.GetRootComponent3(True)
+                Dim swSelMgr As Solid.SelectionMgr = swModel.SelectionManager
 
                 For Each swSelectedFace As Solid.Face2 In lstFaces
                     Dim selData As Solid.SelectData = Nothing
@@ -158,7 +158,7 @@ Namespace CreatePlates
                         feature = feature.GetNextFeature()
                     End While
 
-                    Dim modelDoc As Solid.ModelDoc2 = CType(component.GetModelDoc2, Solid.ModelDoc2)
+                    Dim modelDoc As Solid.ModelDoc2 = component.GetModelDoc2
 
                     swModelDocExt.SelectByID2(String.Format("{0}@{1}@{2}", planeName, component.Name, swRootComponent.Name2), "PLANE", 0, 0, 0, True, 0, Nothing, 0)
 
