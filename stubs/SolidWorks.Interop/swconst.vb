@@ -68,10 +68,6 @@ Namespace SolidWorks.Interop.swconst
         swFeatMgrPaneTop = 0
     End Enum
 
-    Public Enum swTreeControlItemType_e
-        swFeatureManagerItem_Unsupported = 0
-    End Enum
-
     Public Enum swFeatureTreeFolderType_e
         swFeatureTreeFolder_Containing = 2
     End Enum

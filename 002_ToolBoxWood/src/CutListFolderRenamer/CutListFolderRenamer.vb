@@ -109,7 +109,7 @@ Namespace CutListFolderRenamer
                 Dim swModel As ModelDoc2 = DirectCast(context.SwApp.ActiveDoc, ModelDoc2)
                 Dim PropName As String = String.Empty
                 Dim fm As IFeatureManager = swModel.FeatureManager
-                Dim feat As ITreeControlItem = fm.GetFeatureTreeRootItem2(CInt(swTreeControlItemType_e.swFeatureManagerItem_Unsupported)).GetFirstChild
+                Dim feat As ITreeControlItem = fm.GetFeatureTreeRootItem2(CInt(swFeatureMgrPane_e.swFeatMgrPaneTop)).GetFirstChild
 
                 Dim customPropMgrCon As CustomPropertyManager = TryCast(swModel.GetActiveConfiguration(), Configuration).CustomPropertyManager
                 Dim customPropMgr1 As CustomPropertyManager = swModel.Extension.CustomPropertyManager("")
