@@ -256,7 +256,7 @@ Partial Public Class SwAddin
 
         ' Create the command tabs
 
-        Dim iDocType = 2
+        Dim iDocType = CInt(swDocumentTypes_e.swDocASSEMBLY)
         Dim bResult As Boolean = True
 
         ' If the command tabs exists and it is being asked to refresh, release it first.
@@ -289,7 +289,7 @@ Partial Public Class SwAddin
         End If
 
         ' Create the command tabs
-        iDocType = 1
+        iDocType = CInt(swDocumentTypes_e.swDocPART)
         bResult = True
 
         ' If the command tabs exists and it is being asked to refresh, release it first.
@@ -318,7 +318,7 @@ Partial Public Class SwAddin
         End If
 
         ' Create the command tabs
-        iDocType = 3
+        iDocType = CInt(swDocumentTypes_e.swDocDRAWING)
         bResult = True
 
         ' If the command tabs exists and it is being asked to refresh, release it first.
