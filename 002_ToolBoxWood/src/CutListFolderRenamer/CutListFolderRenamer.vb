@@ -112,14 +112,14 @@ Namespace CutListFolderRenamer
                 Dim feat As ITreeControlItem = fm.GetFeatureTreeRootItem2(CInt(swFeatureMgrPane_e.swFeatMgrPaneTop)).GetFirstChild
 
                 Dim customPropMgrCon As CustomPropertyManager = TryCast(swModel.GetActiveConfiguration(), Configuration).CustomPropertyManager
-                Dim customPropMgr1 As CustomPropertyManager = swModel.Extension.CustomPropertyManager("")
+                Dim customPropMgrGen As CustomPropertyManager = swModel.Extension.CustomPropertyManager("")
 
                 ' Every value is followed by the separator, the last one included, and empty
                 ' values still add it. For example, values "12" and "A" with separator "_" give
                 ' "12_A_".
                 If _settings.PropertyNames IsNot Nothing Then
                     For Each prop As CustomProperty In _settings.PropertyNames.ToList
-                        Dim value As String = GetCustomProperty(customPropMgr1, customPropMgrCon, prop.Name)
+                        Dim value As String = GetCustomProperty(customPropMgrGen, customPropMgrCon, prop.Name)
                         PropName &= value & _settings.PropertySeperator
                     Next
                 End If
